@@ -47,8 +47,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The password goes into con, which is a separate field from cadenaconexion, the one used for
-    ''' connecting and loading.
+    ''' The password goes into cadenaconexion, the connection every job uses.
     ''' </summary>
     Private Sub CargarVariablesServicios()
 
@@ -65,7 +64,7 @@ Partial Public Class MainWindow
 50:             n = mixmldoc.SelectSingleNode("/alritix/Valores/p")
 60:             pass = n.InnerText.ToString()
 
-70:             con.PassPostgres = pass
+70:             cadenaconexion.PassPostgres = pass
 80:         Else
 90:             MsgBox("No se puede encontra el archivo servicios,Verifique la exitencia de ese archivo", MsgBoxStyle.Critical)
 100:        End If
@@ -112,6 +111,48 @@ Partial Public Class MainWindow
 110:        AddHandler Timer3.Tick, AddressOf Timer3_Tick
         Catch ex As Exception
             SaveError("Sincronizador", "MainWindow", "MainWindow_Initialized", "Sub", "", Err.Erl.ToString, ex, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' The start: shows the logs, loads the settings files and the saved connection, fills the
+    ''' table lists, starts the cycles and the backup schedule, then hides to the tray.
+    ''' </summary>
+    Private Sub MainWindow_Loaded(ByVal sender As System.Object, ByVal e As System.Windows.RoutedEventArgs) Handles Me.Loaded
+        Try
+10:         rich_txt_log.Document = myFlowDoc
+20:         log_bajada.Document = myFlowDocBajar
+30:         log_api.Document = myFlowAPI
+40:         log_SQL.Document = MyFlowSQL
+50:         log_Ideal.Document = MyFlowIdeal
+60:         cargawingenser()
+70:         CargarVariablesServicios()
+80:         Dim rutaGen As String = AppDomain.CurrentDomain.BaseDirectory & "sincronizargen.xml"
+90:         If File.Exists(rutaGen) Then
+100:            Dim xmlGen As New Xml.XmlDocument
+110:            xmlGen.Load(rutaGen)
+120:            txt_servidor.Text = xmlGen.SelectSingleNode("/alritix/Valores/ruta").InnerText
+130:            txt_password.Password = xmlGen.SelectSingleNode("/alritix/Valores/pass").InnerText
+140:            txt_base.Text = xmlGen.SelectSingleNode("/alritix/Valores/base").InnerText
+150:            btn_conectar_Click_1(btn_conectar, e)
+            End If
+160:        CargaHalSincronizacion()
+            Try
+170:            ObtenerTablasExistentesAbajo()
+            Catch ex As Exception
+                SaveError("Sincronizador", "MainWindow", "MainWindow_Loaded", "Sub", "", Err.Erl.ToString, ex, "")
+            End Try
+180:        ObtenerTablasSoloArriba()
+190:        ObtenerTablasDatos()
+200:        ObtenerTablasSincAbajo()
+210:        Timer1.Start()
+220:        TimerApi.Start()
+230:        TimerPing.Start()
+240:        TimerIdeal.Start()
+250:        SincronizadorDeBackUp()
+260:        minimiza()
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "MainWindow_Loaded", "Sub", "", Err.Erl.ToString, ex, "")
         End Try
     End Sub
 

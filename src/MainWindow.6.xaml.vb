@@ -269,9 +269,63 @@ Partial Public Class MainWindow
         End Try
     End Sub
 
+    ''' <summary>
+    ''' Looks for pg_dump: first the program's own pgsql\bin, then the PostgreSQL install folder that
+    ''' the registry names (the first key under HKLM\SOFTWARE\PostgreSQL\Installations).
+    ''' </summary>
+    Private Sub PG_DumpExePath()
+        Try
+10:         Dim propio As String = Environment.CurrentDirectory + "\pgsql\bin\pg_dump.exe"
+20:         If File.Exists(propio) Then
+30:             strInstallLocation = Environment.CurrentDirectory + "\pgsql\"
+40:             strPG_dumpPath = propio
+50:         Else
+60:             Using instalaciones = Microsoft.Win32.Registry.LocalMachine.OpenSubKey("SOFTWARE\PostgreSQL\Installations")
+70:                 Using instalacion = instalaciones.OpenSubKey(instalaciones.GetSubKeyNames()(0))
+80:                     strInstallLocation = instalacion.GetValue("Base Directory").ToString()
+90:                     strPG_dumpPath = Path.Combine(strInstallLocation, "bin\pg_dump.exe")
+                    End Using
+                End Using
+100:        End If
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "PG_DumpExePath", "Sub", "", Err().Erl.ToString(), ex, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' Writes crbk.bat, which dumps the local base of cadenaconexion (custom format) into
+    ''' backup\base.backup, the file ComprimirArchivo zips.
+    ''' </summary>
+    Private Function CrearBatBackUpBase() As String
+        Try
+10:         Dim bat As New StringBuilder
+20:         bat.AppendLine("@echo off")
+30:         bat.AppendLine("set ""PGPASSWORD=" & cadenaconexion.PassPostgres & """")
+40:         bat.AppendLine("""" & strPG_dumpPath & """ -h " & cadenaconexion.HostPostgres & " -p 5432 -U postgres -F c -f """ & Environment.CurrentDirectory & "\backup\base.backup"" """ & cadenaconexion.DataBasePostgres & """")
+50:         File.WriteAllText(Environment.CurrentDirectory + "\crbk.bat", bat.ToString())
+60:         Return "True|Archivo de respaldo creado"
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "CrearBatBackUpBase", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            Return "False|Error al crear el archivo de respaldo:" + ex.Message
+        End Try
+    End Function
+
 #End Region
 
 #Region "Ejecutar StartBDC"
+
+    ''' <summary>
+    ''' When the process that starts the local base ends, the connection is tested again as
+    ''' btn_conectar does; Exited arrives on another thread, so it goes through the Dispatcher.
+    ''' </summary>
+    Private Sub procStar_Exited(ByVal sender As Object, ByVal e As System.EventArgs) Handles procStar.Exited
+10:     Try
+20:         Dispatcher.Invoke(Sub() btn_conectar_Click_1(btn_conectar, New System.Windows.RoutedEventArgs()))
+        Catch ex As Exception
+30:         SaveError("Sincronizador", "MainWindow", "procStar_Exited", "Sub", "", Err().Erl.ToString(), ex, "")
+        End Try
+    End Sub
+
 #End Region
 
 #Region "Ejecutar Backup startbdc"
@@ -419,6 +473,93 @@ Partial Public Class MainWindow
             SaveError("Sincronizador", "MainWindow", "BgAPI_RunWorkerCompleted", "Sub", "", Err().Erl.ToString(), ex, "")
         End Try
     End Sub
+
+    ''' <summary>
+    ''' Asks the cloud for the pending command of this kind for the company. The answer comes back as
+    ''' it is ("flag|message|payload"); with no answer it is "False|message|".
+    ''' </summary>
+    Private Function BusarApiEjecutar(ByVal tipo As ApiList) As String
+        Try
+10:         Dim respuesta As String = Api("id=20&idempresa=" & numemp & "&tipo=" & CInt(tipo))
+20:         If String.IsNullOrEmpty(respuesta) Then
+30:             Return "False|El servidor no respondió a la consulta del API " & tipo.ToString() & "|"
+            End If
+40:         Return respuesta
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "BusarApiEjecutar", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            Return "False|Error al consultar el API " & tipo.ToString() & "|"
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' The backup command: runs the copy unless one is already running, and keeps the outcome in
+    ''' api.Resultado.
+    ''' </summary>
+    Private Function VerificarEjecucionDelApi(ByVal api As clsApi) As String
+        Try
+10:         If BgBackUp.IsBusy Then
+20:             Return "False|Ya se está realizando una copia de seguridad"
+            End If
+30:         If RealizarCopiaSeguridad() Then
+40:             api.Resultado = "Copia de seguridad realizada"
+50:             Return "True|Copia de seguridad realizada por el API " & api.Id_Api
+            End If
+60:         api.Resultado = "Error al realizar la copia de seguridad"
+70:         Return "False|Error al realizar la copia de seguridad del API " & api.Id_Api
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "VerificarEjecucionDelApi", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            Return "False|Error al realizar la copia de seguridad del API " & api.Id_Api
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' Reports a command's outcome back to the cloud.
+    ''' </summary>
+    Private Sub EjecutarApi1(ByVal api As clsApi)
+        Try
+10:         Me.Api("id=21&idempresa=" & numemp & "&idapi=" & api.Id_Api & "&terminal=" & api.IdBarra & "&resultado=" & Uri.EscapeDataString(If(api.Resultado, "")))
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "EjecutarApi1", "Sub", "", Err().Erl.ToString(), ex, "")
+        End Try
+    End Sub
+
+    ''' <summary>
+    ''' InsertUpdateEnBase: runs the command on the local base in a transaction and reports it.
+    ''' </summary>
+    Private Function EjecutarApi2(ByVal api As clsApi) As String
+        Try
+10:         If New Cls_Conexion().SQLRollBack(cadenaconexion.ToString, api.Datos) Then
+20:             api.Resultado = "Comando ejecutado correctamente"
+            Else
+30:             api.Resultado = "Error al ejecutar el comando"
+            End If
+40:         EjecutarApi1(api)
+50:         Return api.Resultado & " (API " & api.Id_Api & ")"
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "EjecutarApi2", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            Return "Error al ejecutar el comando (API " & api.Id_Api & ")"
+        End Try
+    End Function
+
+    ''' <summary>
+    ''' SQLEnBase: runs the command as a query and reports its first table as JSON.
+    ''' </summary>
+    Private Function EjecutarApi3(ByVal api As clsApi) As String
+        Try
+10:         Dim datos As DataSet = New Cls_Conexion().Ds(cadenaconexion.ToString, api.Datos, "consulta")
+20:         If datos Is Nothing OrElse datos.Tables.Count = 0 Then
+30:             api.Resultado = "Error en la consulta"
+40:             EjecutarApi1(api)
+50:             Return "Error en la consulta del API " & api.Id_Api
+            End If
+60:         api.Resultado = DataTableToJSon(datos.Tables(0))
+70:         EjecutarApi1(api)
+80:         Return "Consulta del API " & api.Id_Api & " ejecutada: " & datos.Tables(0).Rows.Count & " filas"
+        Catch ex As Exception
+            SaveError("Sincronizador", "MainWindow", "EjecutarApi3", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            Return "Error en la consulta del API " & api.Id_Api
+        End Try
+    End Function
 #End Region
 
 End Class

@@ -80,8 +80,6 @@ Partial Public Class MainWindow
 #Region "Hilo Ping Test"
 
 
-    Private Property TimerPing As C1.Util.Timer
-
     Private Sub BgPing_DoWork(sender As Object, e As System.ComponentModel.DoWorkEventArgs) Handles BgPing.DoWork
 
 10:     Try
@@ -99,6 +97,7 @@ Partial Public Class MainWindow
 70:         End If
 
 80:         Dim idBarras As Long = New Cls_Conexion().RetEscalar(cadenaconexion.ToString, "Select id from id_barras_cajas where user_maquina='" + Replace(mihalemp, "'", "''") + "'")
+85:         Id_Barras_Cajas_Actual = idBarras
 
 
 90:         apiresultado = Api("id=22&idempresa=" & numemp & "&terminal=" & idBarras & "&vp=" + versionPrac + "&vs=" + versionSinc)
@@ -247,6 +246,8 @@ Partial Public Class MainWindow
 
 
 500:        AnalisisEstructura()
+502:        ConfGlobal()
+504:        AnalisisConfiguraciones()
 
 
 510:        mymessage = New MessageSincronizacionBaseIdeal

@@ -78,49 +78,6 @@ Partial Public Class MainWindow
     Dim Aplastado As Boolean = False
     Dim aplastado2 As Boolean = False
 
-    Friend WithEvents TaskBarIcon As Hardcodet.Wpf.TaskbarNotification.TaskbarIcon
-    Friend WithEvents bordeAbrir As Border
-    Friend WithEvents btnAbrir As Button
-    Friend WithEvents lbl_mensajes As Label
-    Friend WithEvents lbl_ruta As Label
-    Friend WithEvents txt_servidor As TextBox
-    Friend WithEvents Label1 As Label
-    Friend WithEvents lbl_base As Label
-    Friend WithEvents txt_base As TextBox
-    Friend WithEvents txt_password As PasswordBox
-    Friend WithEvents btn_cambiarruta As Button
-    Friend WithEvents btn_guardar As Button
-    Friend WithEvents btn_conectar As Button
-    Friend WithEvents TabItem1 As TabItem
-    Friend WithEvents rich_txt_log As RichTextBox
-    Friend WithEvents lstSubida As ListBox
-    Friend WithEvents btnCopSub As Button
-    Friend WithEvents btnSincSub As Button
-    Friend WithEvents TabItem3 As TabItem
-    Friend WithEvents log_bajada As RichTextBox
-    Friend WithEvents lstBajada As ListBox
-    Friend WithEvents btnCopBaj As Button
-    Friend WithEvents TabItem2 As TabItem
-    Friend WithEvents log_api As RichTextBox
-    Friend WithEvents log_SQL As RichTextBox
-    Friend WithEvents btnCopApi As Button
-    Friend WithEvents btnSQL As Button
-    Friend WithEvents TabItem5 As TabItem
-    Friend WithEvents log_Ideal As RichTextBox
-    Friend WithEvents btnCopIdeal As Button
-    Friend WithEvents TabItem4 As TabItem
-    Friend WithEvents log_clip As RichTextBox
-    Friend WithEvents btn_sincro As Button
-    Friend WithEvents btn_sincronizar As Button
-    Friend WithEvents SemSub As Label
-    Friend WithEvents SemBaj As Label
-    Friend WithEvents SemApi As Label
-    Friend WithEvents SemPing As Label
-    Friend WithEvents SemIdeal As Label
-    Friend WithEvents lblInfo As Label
-    Friend WithEvents pbBackup As ProgressBar
-    Friend WithEvents btn_Minimizar As Button
-    Friend WithEvents btn_Cerrar As Button
 
     Public Sub New()
         InitializeComponent()
