@@ -174,8 +174,8 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' The name parts are not zero-padded. For example, month 3 gives "_3_", and two runs in the
-    ''' same minute produce the same name. Old copies are pruned only after a successful
-    ''' compression.
+    ''' same minute produce the same name. Old copies are pruned, and the new zip is handed to
+    ''' SubirArchivoFTP, only after a successful compression.
     ''' </summary>
     Private Sub procBackUp_Exited(ByVal sender As Object, ByVal e As System.EventArgs) Handles procBackUp.Exited
 10:     Try
@@ -184,7 +184,7 @@ Partial Public Class MainWindow
 40:         Dim P As Boolean = ComprimirArchivo(nombre)
 50:         If P = True Then
 60:             CopiasAlmacenadas()
-70:
+70:             SubirArchivoFTP(nombre, BaseNumEmpresa)
             End If
 80:
         Catch ex As Exception
