@@ -51,6 +51,8 @@ Public Class Cls_Conexion
 150:
             End Try
 160:
+        Catch ex As Exception
+            SaveError("Sincronizador", "Cls_Conexion", "LimpiarNull", "Function", "System.Boolean", Err.Erl.ToString, ex, "")
         Finally
 170:        _con.Close()
 180:
@@ -106,7 +108,7 @@ Public Class Cls_Conexion
 140:
             Catch ex As Exception
 150:            SQLRollBack = False
-160:            transaction.Rollback()
+160:            If transaction IsNot Nothing Then transaction.Rollback()
                 SaveError("Sincronizador", "Cls_Conexion", "SQLRollBack", "Function", "System.Boolean", Err.Erl.ToString, ex, "")
 170:
             Finally

@@ -46,7 +46,7 @@ Partial Public Class MainWindow
 50:                 Exit For
                 End If
 70:         Next
-80:         Dim r As String = ApiConf("id=6&t=" & tabla & "&v=" & valor & "&c=" & nomcampo & "&e=" & emp & "&i=" & id & "&ta=" & tipoActualizacion & "&td=" & tipoDato)
+80:         Dim r As String = ApiConf("id=6&t=" & tabla & "&v=" & Uri.EscapeDataString(valor) & "&c=" & nomcampo & "&e=" & emp & "&i=" & id & "&ta=" & tipoActualizacion & "&td=" & tipoDato)
 90:         Dim msg As New MessageSincronizacionBaseIdeal
 100:        If tipoActualizacion = "u" Then
 110:            If InStr(r, "Error", CompareMethod.Text) > 0 Then
@@ -186,14 +186,14 @@ Partial Public Class MainWindow
 250:            strVerificacion += Item + " "
 260:            For Each dr As DataRow In dtIdeal.Rows
 270:                If dr("cn") = Item Then
-280:                    If InStr(dr("cd"), "nextval", CompareMethod.Text) > 0 Then
+280:                    If InStr(dr("cd").ToString, "nextval", CompareMethod.Text) > 0 Then
 290:                        sqlCampos += "ALTER TABLE " + IdentificadorSql(tabla) + " ADD COLUMN " + IdentificadorSql(Item) + " bigserial;"
 300:                    Else
 310:                        sqlCampos &= "ALTER TABLE " + IdentificadorSql(tabla) + " ADD COLUMN " + IdentificadorSql(Item) + " " & dr("dt") & " "
 320:                        If dr("in") = "NO" Then
 330:                            sqlCampos += " NOT NULL "
 340:                        End If
-350:                        If dr("cd").ToString.Length > 0 And InStr(dr("cd"), "nextval", CompareMethod.Text) = 0 Then
+350:                        If dr("cd").ToString.Length > 0 And InStr(dr("cd").ToString, "nextval", CompareMethod.Text) = 0 Then
 360:                            sqlCampos &= " DEFAULT " & dr("cd")
 370:                        End If
 380:                        sqlCampos += ";"

@@ -164,6 +164,8 @@ Namespace Sincronizador
                 Dim reader As New IO.StreamReader(dataStream)
 210:
                 Dim responseFromServer As String = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
                 Return responseFromServer
             Catch ex As Exception
 230:
@@ -214,6 +216,8 @@ Namespace Sincronizador
                 Dim reader As New IO.StreamReader(dataStream)
 160:
                 Dim responseFromServer As String = reader.ReadToEnd()
+                reader.Close()
+                response.Close()
                 Return responseFromServer
             Catch ex As Exception
 180:

@@ -248,7 +248,7 @@ Partial Public Class MainWindow
 440:                    Dim da5 = cl.Ds(cadenaconexion.ToString, actualizaidrealclientebuscar, "Cliente")
 450:                    idclienteconectado = 0
                         If da5.Tables("cliente").Rows.Count > 0 Then
-460:                        idr = da5.Tables("Cliente").Rows(0).Item("cedula")
+460:                        idr = da5.Tables("Cliente").Rows(0).Item("cedula").ToString
                         Else
                             idr = ""
                         End If
@@ -295,7 +295,7 @@ Partial Public Class MainWindow
 760:                        If row.Item("column_name").ToString <> "idreal" Then
 770:                            If row.Item("data_type").ToString.ToLower = "bigint" Or row.Item("data_type").ToString.ToLower = "integer" Or row.Item("data_type").ToString.ToLower = "double precision" Then
 780:                                If IsNumeric(row2(row.Item("column_name").ToString).ToString) Then
-790:                                    datoscampos = datoscampos & "~~" & row2(row.Item("column_name").ToString).ToString.Replace(".", String.Empty).Replace(",", ".").ToString
+790:                                    datoscampos = datoscampos & "~~" & Convert.ToString(row2(row.Item("column_name").ToString), Globalization.CultureInfo.InvariantCulture)
 800:
                                     Else
 810:                                    datoscampos = datoscampos & "~~0"
@@ -304,7 +304,7 @@ Partial Public Class MainWindow
 830:
                                 Else
 840:                                If IsNumeric(row2(row.Item("column_name").ToString).ToString) Then
-850:                                    datoscampos = datoscampos & "~~" & row2(row.Item("column_name").ToString).ToString.Replace(".", String.Empty).Replace(",", ".").ToString
+850:                                    datoscampos = datoscampos & "~~" & Convert.ToString(row2(row.Item("column_name").ToString), Globalization.CultureInfo.InvariantCulture)
 860:
                                     ElseIf IsDate(row2(row.Item("column_name").ToString).ToString) Then
 870:                                    If row2(row.Item("column_name").ToString).ToString.Length > 10 Then

@@ -158,6 +158,10 @@ Partial Public Class MainWindow
                         ret = ret.Substring(0, ret.Length - 1)
                         CodError = 530
                     End If
+                    For Each s0 As String In ret.Split("|")
+                        Dim item() As String = s0.Split("~")
+                        If item(0).Length > 0 Then BgBajar.ReportProgress(item(0), item(1))
+                    Next
                     CodError = 540
                     BgBajar.ReportProgress(60, "Finaliza Sincronizacion tabla Local Facturación")
                     CodError = 550

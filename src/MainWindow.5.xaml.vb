@@ -258,7 +258,7 @@ Partial Public Class MainWindow
                                         inicio = 1150
                                         If IsNumeric(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1160
-                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(".", String.Empty).Replace(","c, "."c) & "',"
+                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Replace("."c, "."c) & "',"
                                             inicio = 1170
                                         ElseIf IsDate(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1180
@@ -385,20 +385,24 @@ Partial Public Class MainWindow
                         Else
                             httprequesthttps = "http://" & link1.Trim & "/sincronizador1.php?id=actada&emp=" + mihal + "&reg=" + Idactualizar + "&tab=" + nombretabla + "&local=" & Id_del_Local
                         End If
-                        inicio = 1730
-                        Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(httprequesthttps)
-                        inicio = 1740
-                        Dim response As System.Net.WebResponse = request.GetResponse()
-                        inicio = 1750
-                        Dim reader As StreamReader = New StreamReader(response.GetResponseStream())
-                        inicio = 1760
-                        Using reader
-                            inicio = 1770
-                            Hoja_dato_recibido = reader.ReadToEnd
-                            inicio = 1780
-                            reader.Close()
-                            inicio = 1790
-                        End Using
+                        Try
+                            inicio = 1730
+                            Dim request As System.Net.WebRequest = System.Net.WebRequest.Create(httprequesthttps)
+                            inicio = 1740
+                            Dim response As System.Net.WebResponse = request.GetResponse()
+                            inicio = 1750
+                            Dim reader As StreamReader = New StreamReader(response.GetResponseStream())
+                            inicio = 1760
+                            Using reader
+                                inicio = 1770
+                                Hoja_dato_recibido = reader.ReadToEnd
+                                inicio = 1780
+                                reader.Close()
+                                inicio = 1790
+                            End Using
+                        Catch ex As Exception
+                            registros_actualizados = registros_actualizados & 30 & "~Error al confirmar el registro " & Idactualizar & "|"
+                        End Try
                         inicio = 1800
                     Else
                         inicio = 1810

@@ -168,7 +168,7 @@ Partial Public Class MainWindow
 120:        Return "True|Creaccion de Base Correcta"
         Catch ex As Exception
 140:        SaveError("AlritixNet", "windowInicializarBase", "EjecutarCreateDataBase", "Function", "System.String", Err().Erl, ex, "")
-150:        Return ("False|Error al Crear Base:" + ex.InnerException.ToString())
+150:        Return ("False|Error al Crear Base:" + If(ex.InnerException, ex).ToString())
         End Try
     End Function
 

@@ -317,7 +317,7 @@ Partial Public Class MainWindow
                             "&e=" & numemp & "&i=" & idconf & "&ta=i&td=bigint")
 300:                apiret = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=id_configuraciones_globales_unico&v=" & idconf & _
                             "&e=" & numemp & "&i=" & idconf & "&ta=u&td=bigint")
-310:                apiret = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=valor&v=" & valor & _
+310:                apiret = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=valor&v=" & Uri.EscapeDataString(valor) & _
                             "&e=" & numemp & "&i=" & idconf & "&ta=u&td=text")
 
 320:            End If
@@ -442,7 +442,9 @@ Partial Public Class MainWindow
             vError = 50
             Dim path As String = "descargas"
             vError = 60
-            Dim password As String = "<FTP_PASSWORD>"
+            Dim mixmldoc As New Xml.XmlDocument
+            mixmldoc.Load(AppDomain.CurrentDomain.BaseDirectory & "servicio.xml")
+            Dim password As String = mixmldoc.SelectSingleNode("/alritix/Valores/ftp").InnerText
 
             vError = 70
             Dim folder As String = "emp" + numEmpresa
@@ -466,7 +468,7 @@ Partial Public Class MainWindow
                 vError = 140
             Else
                 vError = 150
-                dirList.CreateFolder(folder)
+                dirList.Create()
                 vError = 160
             End If
 

@@ -9,8 +9,8 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' For every store whose activo field is the text "t", pairs each unique setting with the
     ''' store's local row. When the local row exists but the web service holds a different id, a new
-    ''' remote record is created, and the local row is detached (id_locales=0) if the new id
-    ''' differs. When no local row exists, the remote row is copied down if present; otherwise both
+    ''' remote record is created, and the local row is detached (id_locales=0) if a new id came back
+    ''' and differs. When no local row exists, the remote row is copied down if present; otherwise both
     ''' sides are created from valor_defecto, with "" when it is null.
     ''' </summary>
     Private Sub ConfLocal()
@@ -68,7 +68,7 @@ Partial Public Class MainWindow
                                 ' Insertamos Aqui el Tema Arriba y Abajo.
 230:                            idabajoTablaArriba = InsertarRegistroArribayAbajo(idLocal, idConfLocalUnica, arrayresp(2))
 
-240:                            If CLng(arrayresp(1)) <> idabajoTablaArriba Then
+240:                            If idabajoTablaArriba > 0 AndAlso CLng(arrayresp(1)) <> idabajoTablaArriba Then
 250:                                resultado = New Cls_Conexion().SQLRollBack(cadenaconexion.ToString, "Update configuraciones_locales set id_locales=0 where id=" & idabajo)
                                 End If
                                 'Si no existe, tenemos tambie? que insertar Arriba.
@@ -85,6 +85,7 @@ Partial Public Class MainWindow
 
 310:                        If idabajoTablaArriba > 0 Then
                                 'Si existe el id_abajo=idarriba y lo actualizar el id_arriba para guardar el id_local
+315:                            valor = jsonadataset(ApiConf("id=8&ne=" & numemp & "&t=configuraciones_locales")).Tables(0).Select("id in (" & idabajoTablaArriba & ")")(0).Item("valor").ToString
 320:                            If InsertarValorIdLocalAbajo(idLocal, idConfLocalUnica, valor, idabajoTablaArriba) <> 0 Then
 
                                 Else
@@ -301,7 +302,7 @@ Partial Public Class MainWindow
 
 40:         dr = dt.Select("id_configuraciones_globales_unico in (" & idabajo & ")")
 50:         If dr.Count > 0 Then
-60:             resp2 = ApiConf("id=11&t=configuraciones_locales&e=" & numemp & "&i=" & idabajo & "&v=" & valor & "&l=" & idLocal & "&icu=" & idConfiguracionLocalUnica & "&tp=u")
+60:             resp2 = ApiConf("id=11&t=configuraciones_locales&e=" & numemp & "&i=" & idabajo & "&v=" & Uri.EscapeDataString(valor) & "&l=" & idLocal & "&icu=" & idConfiguracionLocalUnica & "&tp=u")
 70:             If InStr(resp2, "Error en la consulta", CompareMethod.Text) > 0 Then
 80:                 Return False
                 Else
@@ -309,7 +310,7 @@ Partial Public Class MainWindow
                 End If
             Else
 
-130:            resp2 = ApiConf("id=11&t=configuraciones_locales&e=" & numemp & "&i=" & idabajo & "&v=" & valor & "&l=" & idLocal & "&icu=" & idConfiguracionLocalUnica & "&tp=i")
+130:            resp2 = ApiConf("id=11&t=configuraciones_locales&e=" & numemp & "&i=" & idabajo & "&v=" & Uri.EscapeDataString(valor) & "&l=" & idLocal & "&icu=" & idConfiguracionLocalUnica & "&tp=i")
 140:            If InStr(resp2, "Error en la consulta", CompareMethod.Text) > 0 Then
 150:                Return False
                 Else
@@ -326,23 +327,23 @@ Partial Public Class MainWindow
 
     ''' <summary>
     ''' The service creates the record and answers with its new id. That same number becomes both id
-    ''' and idreal locally, so the two sides share one key.
+    ''' and idreal locally, so the two sides share one key. Returns 0 when the local insert fails.
     ''' </summary>
     Private Function InsertarRegistroArribayAbajo(idLocal As Long, idConfLocalUnica As Long, Valor As String) As Long
         Try
             Dim resp As String
-10:         resp = ApiConf("id=10&t=configuraciones_locales&v=" & Valor & "&e=" & numemp & "&l=" & idLocal & "&icu=" & idConfLocalUnica)
+10:         resp = ApiConf("id=10&t=configuraciones_locales&v=" & Uri.EscapeDataString(Valor) & "&e=" & numemp & "&l=" & idLocal & "&icu=" & idConfLocalUnica)
 20:         If IsNumeric(resp) Then
                 ' setval with true makes the next nextval on the named sequence return max+1. For
                 ' example, a max of 57 gives 58.
                 Dim resul As Boolean
 30:             resul = New Cls_Conexion().SQLRollBack(cadenaconexion.ToString, "Insert into configuraciones_locales(id,id_configuraciones_locales_unico,valor,idreal,id_locales) values ( " & resp & "," & idConfLocalUnica & ",'" & Replace(Valor, "'", "''") & "'," & resp & "," & idLocal & ")")
-
+35:             If resul = False Then Return 0
                 ' Read after the insert so the maximum includes the id just written.
                 Dim maxlocal As Long
 40:             maxlocal = New Cls_Conexion().RetEscalar(cadenaconexion.ToString, "Select max(id) as cont from configuraciones_locales")
 
-50:             resul = New Cls_Conexion().SQLRollBack(cadenaconexion.ToString, "SELECT pg_catalog.setval('configuraciones_locales_unico_id_seq'," & maxlocal & ", true);")
+50:             resul = New Cls_Conexion().SQLRollBack(cadenaconexion.ToString, "SELECT pg_catalog.setval('configuraciones_locales_id_seq'," & maxlocal & ", true);")
 
             End If
 70:         Return resp

@@ -8,6 +8,7 @@ Imports System.Windows.Documents
 Imports Xceed.Ftp
 Imports Xceed.FileSystem
 Imports Xceed.Zip
+Imports Errores.mod_errores
 
 Namespace Sincronizador
 Partial Public Class MainWindow
@@ -86,105 +87,110 @@ Partial Public Class MainWindow
 
                                         Try
                                             Dim ic As Integer = 0
-                                            ' ic keeps TipoDatoCampos in step with Campos. If
-                                            ' TipoDato is shorter, the index fails and the
-                                            ' remaining fields of this record are skipped.
+                                            ' ic keeps TipoDatoCampos in step with Campos. A
+                                            ' field that fails (for example past the end of a
+                                            ' shorter TipoDato) is logged, and the next field
+                                            ' is compared.
                                             For Each CampoIndividual As String In Campos
-                                                MensajeBaseCloud = New MessageSincronizacionBaseIdeal
-                                                MensajeBaseCloud.Tabla = Tabla
-                                                MensajeBaseCloud.Campo = idCloud & "-" & CampoIndividual
+                                                Try
+                                                    MensajeBaseCloud = New MessageSincronizacionBaseIdeal
+                                                    MensajeBaseCloud.Tabla = Tabla
+                                                    MensajeBaseCloud.Campo = idCloud & "-" & CampoIndividual
 
-                                                ' Only "t" counts as true. DBNull and any other text
-                                                ' count as false, so null and false compare equal
-                                                ' and are never corrected.
-                                                If TipoDatoCampos(ic) = "boolean" Then
-                                                    Dim ben As Boolean
-                                                    Dim banIdeal As Boolean
-                                                    If RowsIdeal(0).Item(CampoIndividual) Is DBNull.Value Then
-                                                        banIdeal = False
-                                                    ElseIf RowsIdeal(0).Item(CampoIndividual) = "t" Then
-                                                        banIdeal = True
+                                                    ' Only "t" counts as true. DBNull and any other text
+                                                    ' count as false, so null and false compare equal
+                                                    ' and are never corrected.
+                                                    If TipoDatoCampos(ic) = "boolean" Then
+                                                        Dim ben As Boolean
+                                                        Dim banIdeal As Boolean
+                                                        If RowsIdeal(0).Item(CampoIndividual) Is DBNull.Value Then
+                                                            banIdeal = False
+                                                        ElseIf RowsIdeal(0).Item(CampoIndividual) = "t" Then
+                                                            banIdeal = True
+                                                        Else
+                                                            banIdeal = False
+                                                        End If
+
+                                                        If DR(CampoIndividual) Is DBNull.Value Then
+                                                            ben = False
+                                                        ElseIf DR(CampoIndividual) = "t" Then
+                                                            ben = True
+                                                        Else
+                                                            ben = False
+                                                        End If
+                                                        ' The cloud value always wins: only mismatches
+                                                        ' trigger ActualizarValor, and ben is the cloud
+                                                        ' side.
+                                                        If banIdeal = ben Then
+                                                            MensajeBaseCloud.Mensaje = "Dato Correcto:"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                        Else
+                                                            MensajeBaseCloud.Mensaje = "Dato Incorrecto"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                            ActualizarValor(Tabla, ben, CampoIndividual, numemp, idCloud, "u"c, "boolean")
+                                                        End If
+                                                    ElseIf TipoDatoCampos(ic) = "double precision" Then
+                                                        Dim dpi As Double = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), 0, RowsIdeal(0).Item(CampoIndividual))
+                                                        ' The cloud text has "." changed to ",", so
+                                                        ' converting it to Double depends on a culture that
+                                                        ' uses a comma as the decimal separator. Under such
+                                                        ' a culture "12.5" becomes "12,5" and reads as 12.5.
+                                                        Dim dpc As Double = IIf(IsDBNull(DR(CampoIndividual)), 0, DR(CampoIndividual).ToString.Replace(".", ","))
+                                                        ' Both values are compared exactly, with no
+                                                        ' tolerance.
+                                                        If dpi = dpc Then
+                                                            MensajeBaseCloud.Mensaje = "Dato Correcto:"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                        Else
+                                                            MensajeBaseCloud.Mensaje = "Dato Incorrecto"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                            ActualizarValor(Tabla, dpc, CampoIndividual, numemp, idCloud, "u"c, "double precision")
+                                                        End If
+                                                    ElseIf TipoDatoCampos(ic) = "bigint" Then
+                                                        ' DBNull is read as 0, so a null on one side and 0
+                                                        ' on the other count as equal.
+                                                        Dim bii As Long = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), 0, RowsIdeal(0).Item(CampoIndividual))
+                                                        Dim bic As Long = IIf(IsDBNull(DR(CampoIndividual)), 0, DR(CampoIndividual))
+
+                                                        If bii = bic Then
+                                                            MensajeBaseCloud.Mensaje = "Dato Correcto:"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                        Else
+                                                            MensajeBaseCloud.Mensaje = "Dato Incorrecto"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                            ActualizarValor(Tabla, bic, CampoIndividual, numemp, idCloud, "u"c, "bigint")
+                                                        End If
+
                                                     Else
-                                                        banIdeal = False
+
+                                                        ' Every type other than boolean, double precision or
+                                                        ' bigint is compared as text, with DBNull read as
+                                                        ' "".
+                                                        Dim sii As String = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), "", RowsIdeal(0).Item(CampoIndividual))
+                                                        Dim sic As String = IIf(IsDBNull(DR(CampoIndividual)), "", DR(CampoIndividual))
+                                                        If sii = sic Then
+                                                            MensajeBaseCloud.Mensaje = "Dato Correcto:"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                        Else
+                                                            MensajeBaseCloud.Mensaje = "Dato Incorrecto"
+                                                            MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
+                                                            BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
+                                                            ActualizarValor(Tabla, sic, CampoIndividual, numemp, idCloud, "u"c, "text")
+                                                        End If
+
+
                                                     End If
 
-                                                    If DR(CampoIndividual) Is DBNull.Value Then
-                                                        ben = False
-                                                    ElseIf DR(CampoIndividual) = "t" Then
-                                                        ben = True
-                                                    Else
-                                                        ben = False
-                                                    End If
-                                                    ' The cloud value always wins: only mismatches
-                                                    ' trigger ActualizarValor, and ben is the cloud
-                                                    ' side.
-                                                    If banIdeal = ben Then
-                                                        MensajeBaseCloud.Mensaje = "Dato Correcto:"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                    Else
-                                                        MensajeBaseCloud.Mensaje = "Dato Incorrecto"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                        ActualizarValor(Tabla, ben, CampoIndividual, numemp, idCloud, "u"c, "boolean")
-                                                    End If
-                                                ElseIf TipoDatoCampos(ic) = "double precision" Then
-                                                    Dim dpi As Double = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), 0, RowsIdeal(0).Item(CampoIndividual))
-                                                    ' The cloud text has "." changed to ",", so
-                                                    ' converting it to Double depends on a culture that
-                                                    ' uses a comma as the decimal separator. Under such
-                                                    ' a culture "12.5" becomes "12,5" and reads as 12.5.
-                                                    Dim dpc As Double = IIf(IsDBNull(DR(CampoIndividual).ToString.Replace(".", ",")), 0, DR(CampoIndividual).ToString.Replace(".", ","))
-                                                    ' Both values are compared exactly, with no
-                                                    ' tolerance.
-                                                    If dpi = dpc Then
-                                                        MensajeBaseCloud.Mensaje = "Dato Correcto:"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                    Else
-                                                        MensajeBaseCloud.Mensaje = "Dato Incorrecto"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                        ActualizarValor(Tabla, dpc, CampoIndividual, numemp, idCloud, "u"c, "double precision")
-                                                    End If
-                                                ElseIf TipoDatoCampos(ic) = "bigint" Then
-                                                    ' DBNull is read as 0, so a null on one side and 0
-                                                    ' on the other count as equal.
-                                                    Dim bii As Long = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), 0, RowsIdeal(0).Item(CampoIndividual))
-                                                    Dim bic As Long = IIf(IsDBNull(DR(CampoIndividual)), 0, DR(CampoIndividual))
-
-                                                    If bii = bic Then
-                                                        MensajeBaseCloud.Mensaje = "Dato Correcto:"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                    Else
-                                                        MensajeBaseCloud.Mensaje = "Dato Incorrecto"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                        ActualizarValor(Tabla, bic, CampoIndividual, numemp, idCloud, "u"c, "bigint")
-                                                    End If
-
-                                                Else
-
-                                                    ' Every type other than boolean, double precision or
-                                                    ' bigint is compared as text, with DBNull read as
-                                                    ' "".
-                                                    Dim sii As String = IIf(IsDBNull(RowsIdeal(0).Item(CampoIndividual)), "", RowsIdeal(0).Item(CampoIndividual))
-                                                    Dim sic As String = IIf(IsDBNull(DR(CampoIndividual)), "", DR(CampoIndividual))
-                                                    If sii = sic Then
-                                                        MensajeBaseCloud.Mensaje = "Dato Correcto:"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaCorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                    Else
-                                                        MensajeBaseCloud.Mensaje = "Dato Incorrecto"
-                                                        MensajeBaseCloud.Estado = EstadoSincronizacion.EstructuraTablaIncorrecta
-                                                        BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
-                                                        ActualizarValor(Tabla, sic, CampoIndividual, numemp, idCloud, "u"c, "text")
-                                                    End If
-
-
-                                                End If
-
+                                                Catch ex As Exception
+                                                    SaveError("Sincronizador", "MainWindow", "AnalisisEstructura", "Sub", "", Err.Erl.ToString, ex, "")
+                                                End Try
                                                 ic = ic + 1
                                             Next
                                         Catch ex As Exception
@@ -218,7 +224,7 @@ ingrearDatos:
                                         Dim ic As Integer = 0
                                         For Each CampoIndividual As String In Campos
                                             insert = ""
-                                            insert = ApiConf("id=6&t=" & Tabla & "&c=" & CampoIndividual & "&v=" & RowCloud(0).Item(CampoIndividual) & "&e=" & numemp & "&i=" & idCloud & "&ta=u&td=" & TipoDatoCampos(ic))
+                                            insert = ApiConf("id=6&t=" & Tabla & "&c=" & CampoIndividual & "&v=" & Uri.EscapeDataString(RowCloud(0).Item(CampoIndividual).ToString) & "&e=" & numemp & "&i=" & idCloud & "&ta=u&td=" & TipoDatoCampos(ic))
                                             ' A failed field is reported and the loop continues,
                                             ' so the record can end up partly filled.
                                             If InStr(insert, "Error", CompareMethod.Text) > 0 Then
@@ -246,11 +252,10 @@ ingrearDatos:
                                         BgIdeal.ReportProgress(MensajeBaseCloud.Estado, MensajeBaseCloud)
                                     End If
                                 End If
-' Every exception for this row is caught and discarded, and the loop moves on to the next cloud
-' row.
+' Every exception for this row is caught and logged, and the loop moves on to the next cloud row.
 FinBusqueda:
                             Catch ex As Exception
-
+                                SaveError("Sincronizador", "MainWindow", "AnalisisEstructura", "Sub", "", Err.Erl.ToString, ex, "")
                             End Try
 
                         Next

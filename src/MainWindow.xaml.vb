@@ -134,7 +134,7 @@ Partial Public Class MainWindow
     End Sub
     Private Sub ShowTrayIcon(show As Boolean)
         Try
-10:         If TaskBarIcon.IsVisible = show Then
+10:         If Not show Then
 20:             TaskBarIcon.Visibility = Windows.Visibility.Hidden
 30:
             Else

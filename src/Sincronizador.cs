@@ -235,304 +235,308 @@ namespace Sincronizador
         public void OnElapsedTime(object source, ElapsedEventArgs e)
         {
             // The timer is stopped while a run is in progress so runs never overlap, however long
-            // the run takes. It is restarted only at the end of the method.
+            // the run takes. It is restarted in the finally block, even when a run throws.
             timer.Enabled = false;
-
-            // The configuration is opened again on every run instead of using the field. This is
-            // because the Set... methods write the last-sync timestamps to the file, and the field
-            // copy loaded at construction would not show those writes.
-            System.Configuration.Configuration cfg = System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None);
-
-            //ESCOLAS
-            dataHoraUltimaSincronizacaoEscLocal = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoEscLocal"].Value));
             try
             {
-                // Each block is decided and caught on its own, so a failure in one block does not
-                // stop the blocks after it.
-                if (PodeSincronizarEscLocal())
+                // The configuration is opened again on every run instead of using the field. This is
+                // because the Set... methods write the last-sync timestamps to the file, and the field
+                // copy loaded at construction would not show those writes.
+                System.Configuration.Configuration cfg = System.Configuration.ConfigurationManager.OpenExeConfiguration(System.Configuration.ConfigurationUserLevel.None);
+
+                //ESCOLAS
+                dataHoraUltimaSincronizacaoEscLocal = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoEscLocal"].Value));
+                try
                 {
-                    EventLog.WriteEntry("O Serviço " + ServiceName + " [EscLocal] começou a ser executado ", EventLogEntryType.Information);
-                    SetDataUltimaSincronizacaoEscLocal(DateTime.Now);
+                    // Each block is decided and caught on its own, so a failure in one block does not
+                    // stop the blocks after it.
+                    if (PodeSincronizarEscLocal())
+                    {
+                        EventLog.WriteEntry("O Serviço " + ServiceName + " [EscLocal] começou a ser executado ", EventLogEntryType.Information);
+                        SetDataUltimaSincronizacaoEscLocal(DateTime.Now);
 
-                    ESCLOCAL escLocal = new ESCLOCAL();
-                    DsESCLOCAL.PROVIDERS_CONSULTADataTable dtProviders = new DsESCLOCAL.PROVIDERS_CONSULTADataTable();
-                    // Reads schools changed in PRODATA since the last sync and writes them into
-                    // VTMANAGER, so this block uses a VTMANAGER connection.
-                    dtProviders = escLocal.GetProvider(connectionStringPRODATA, dataHoraUltimaSincronizacaoEscLocal, nomeUsuarioProdata);
+                        ESCLOCAL escLocal = new ESCLOCAL();
+                        DsESCLOCAL.PROVIDERS_CONSULTADataTable dtProviders = new DsESCLOCAL.PROVIDERS_CONSULTADataTable();
+                        // Reads schools changed in PRODATA since the last sync and writes them into
+                        // VTMANAGER, so this block uses a VTMANAGER connection.
+                        dtProviders = escLocal.GetProvider(connectionStringPRODATA, dataHoraUltimaSincronizacaoEscLocal, nomeUsuarioProdata);
 
-                    DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
-                    dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, null, null);
+                        DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
+                        dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, null, null);
 
-                    OracleConnection cnx = new OracleConnection(connectionStringVTMANAGER);
-                    cnx.Open();
+                        OracleConnection cnx = new OracleConnection(connectionStringVTMANAGER);
+                        cnx.Open();
 
-                    foreach (DsESCLOCAL.PROVIDERS_CONSULTARow linhaProvider in dtProviders.Rows)
-                    { 
-                        //SINCRONIZAR ESCLOCAL
-                        string retorno = string.Empty;
-                        if (SincronizarEscLocal(linhaProvider, dtLocal, cnx, escLocal, ref retorno))
-                        {
-                            string[] retPessoaLocal = retorno.Split(';');
-                            decimal idLocal = decimal.Parse(retPessoaLocal[0]);
-                            decimal idPessoa = decimal.Parse(retPessoaLocal[1]);
-
-                            //SINCRONIZAR ENDEREÇO ESCLOCAL
-                            SincronizarEscLocalEndereco(linhaProvider, cnx, idPessoa, idLocal);
-
-                            //SINCRONIZAR TELEFONE ESCLOCAL
-                            SincronizarEscLocalTelefone(linhaProvider, cnx, idPessoa, idLocal);
-
-                            //SINCRONIZAR EMAIL ESCLOCAL
-                            SincronizarEscLocalMail(linhaProvider, cnx, idPessoa, idLocal);
-                        }
-
-                    }
-
-                    string auxLog = "Sincronização de EscLocal Realizada com Sucesso as " + DateTime.Now.ToString();
-                    LOGERRO l = new LOGERRO();
-                    // The number after "SN" is the log area used across this file: 1 schools, 2
-                    // providers, 3 students/cards, 4 users, 5 schedule rules.
-                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 1, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
-
-                    cnx.Close();
-                }
-            }
-            catch (Exception ex)
-            {
-                SetDataUltimaSincronizacaoEscLocal(dataHoraUltimaSincronizacaoEscLocal);
-
-                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [EscLocal] Erro Original: " + ex.Message, EventLogEntryType.Error);
-                LOGERRO l = new LOGERRO();
-                l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 1, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [EscLocal]", ex.Message, "", connectionStringVTMANAGER);
-            }
-
-            //ALUNO/CARTÃO
-            dataHoraUltimaSincronizacaoEscAlunoCartao = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoEscAlunoCartao"].Value));
-            try
-            {
-                if (PodeSincronizarEscAlunoCartao())
-                {
-                    EventLog.WriteEntry("O Serviço " + ServiceName + " [Aluno/Cartão] começou a ser executado ", EventLogEntryType.Information);
-                    SetDataUltimaSincronizacaoEscAlunoCartao(DateTime.Now);
-
-                    ESCLOCAL escLocal = new ESCLOCAL();
-                    ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
-
-                    DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
-                    dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, null, null);
-
-                    OracleConnection cnx = new OracleConnection(connectionStringVTMANAGER);
-                    cnx.Open();
-
-                    foreach (DsESCLOCAL.ESCLOCALRow linhaLocal in dtLocal.Rows)
-                    { 
-                        //SINCRONIZAR ALUNOS/CARTÃO
-                        DsESCALUNOCARTAO.STUDENTS_CONSULTADataTable dtStudents = new DsESCALUNOCARTAO.STUDENTS_CONSULTADataTable();
-
-                        try
-                        {
-                            // If fetching one school's students fails, the timestamp is reset but
-                            // the loop goes on. That school is processed with an empty table, and
-                            // the next run covers its window again.
-                            dtStudents = escAlunoCartao.GetStudents(connectionStringPRODATA, linhaLocal.IDINTEGRACAO, dataHoraUltimaSincronizacaoEscAlunoCartao);
-                        }
-                        catch (Exception exx)
-                        {
-                            SetDataUltimaSincronizacaoEscAlunoCartao(dataHoraUltimaSincronizacaoEscAlunoCartao);
-                            EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Aluno Cartão] Erro Original: " + exx.Message, EventLogEntryType.Error);
-                            string aux = "Provider: " + linhaLocal.IDINTEGRACAO;
-                            LOGERRO ll = new LOGERRO();
-                            ll.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Aluno/Cartão]", exx.Message, aux, connectionStringVTMANAGER);
-                        }
-
-                        foreach (DsESCALUNOCARTAO.STUDENTS_CONSULTARow linhaStudents in dtStudents.Rows)
-                        {
-                            /* INICIO SINCRONIZAR ALUNO */
+                        foreach (DsESCLOCAL.PROVIDERS_CONSULTARow linhaProvider in dtProviders.Rows)
+                        { 
+                            //SINCRONIZAR ESCLOCAL
                             string retorno = string.Empty;
-                            if (SincronizarEscAlunoCartao(linhaStudents, cnx, escAlunoCartao, ref retorno))
+                            if (SincronizarEscLocal(linhaProvider, dtLocal, cnx, escLocal, ref retorno))
                             {
-                                string[] retorna = retorno.Split(';');
-                                decimal idPessoa = decimal.Parse(retorna[0]);
+                                string[] retPessoaLocal = retorno.Split(';');
+                                decimal idLocal = decimal.Parse(retPessoaLocal[0]);
+                                decimal idPessoa = decimal.Parse(retPessoaLocal[1]);
 
-                                /* INÍCIO SINCRONIZAR ENDEREÇO */
-                                SincronizarEnderecoUsuario(linhaStudents, cnx, idPessoa);
-                                /* FIM SINCRONIZAR ENDEREÇO */
+                                //SINCRONIZAR ENDEREÇO ESCLOCAL
+                                SincronizarEscLocalEndereco(linhaProvider, cnx, idPessoa, idLocal);
 
-                                /* INÍCIO SINCRONIZAR TELEFONE PESSOA */
-                                SincronizarTelefoneUsuario(linhaStudents, cnx, idPessoa);
-                                /* FIM SINCRONIZAR TELEFONE PESSOA */
+                                //SINCRONIZAR TELEFONE ESCLOCAL
+                                SincronizarEscLocalTelefone(linhaProvider, cnx, idPessoa, idLocal);
 
-                                /* INÍCIO SINCRONIZAR E-MAIL PESSOA */
-                                SincronizarMailUsuario(linhaStudents, cnx, idPessoa);
-                                /* FIM SINCRONIZAR E-MAIL PESSOA */
+                                //SINCRONIZAR EMAIL ESCLOCAL
+                                SincronizarEscLocalMail(linhaProvider, cnx, idPessoa, idLocal);
                             }
-                            /* FIM SINCRONIZAR ALUNO */
+
                         }
+
+                        string auxLog = "Sincronização de EscLocal Realizada com Sucesso as " + DateTime.Now.ToString();
+                        LOGERRO l = new LOGERRO();
+                        // The number after "SN" is the log area used across this file: 1 schools, 2
+                        // providers, 3 students/cards, 4 users, 5 schedule rules.
+                        l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 1, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+
+                        cnx.Close();
                     }
-
-                    string auxLog = "Sincronização de Alunos Realizada com Sucesso as " + DateTime.Now.ToString();
-                    LOGERRO l = new LOGERRO();
-                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
-
-                    cnx.Close();
                 }
-            }
-            catch (Exception ex)
-            {
-                SetDataUltimaSincronizacaoEscAlunoCartao(dataHoraUltimaSincronizacaoEscAlunoCartao);
-
-                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Aluno Cartão] Erro Original: " + ex.Message, EventLogEntryType.Error);
-                LOGERRO l = new LOGERRO();
-                l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Aluno/Cartão]", ex.Message, "", connectionStringVTMANAGER);
-            }
-
-            //PROVIDERS
-            dataHoraUltimaSincronizacaoProviders = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoProviders"].Value));
-            try
-            {
-                if (PodeSincronizarProviders())
+                catch (Exception ex)
                 {
-                    EventLog.WriteEntry("O Serviço " + ServiceName + " [Providers] começou a ser executado ", EventLogEntryType.Information);
-                    SetDataUltimaSincronizacaoProviders(DateTime.Now);
+                    SetDataUltimaSincronizacaoEscLocal(dataHoraUltimaSincronizacaoEscLocal);
 
-                    ESCLOCAL escLocal = new ESCLOCAL();
-                    PESSOAENDERECO pessoaEndereco = new PESSOAENDERECO();
-                    PESSOATELEFONE pessoaTelefone = new PESSOATELEFONE();
-                    PESSOAENDERECOELETRONICO pessoaEnderecoEletronico = new PESSOAENDERECOELETRONICO();
-                    
-                    DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
-                    // The reverse direction: schools changed in VTMANAGER by this user id since
-                    // the last sync are written to PRODATA, so the connection here is PRODATA.
-                    dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoProviders, idUsuario);
-
-                    OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
-                    cnx.Open();
-
-                    foreach (DsESCLOCAL.ESCLOCALRow linhaLocal in dtLocal.Rows)
-                    { 
-                        //SINCRONIZAR PROVIDERS
-                        SincronizarProviders(linhaLocal, cnx, escLocal);
-
-                        //SINCRONIZAR ENDEREÇO PROVIDERS
-                        SincronizarProvidersEndereco(linhaLocal, cnx, pessoaEndereco);
-
-                        //SINCRONIZAR TELEFONE PROVIDERS
-                        SincronizarProvidersTelefone(linhaLocal, cnx, pessoaTelefone);
-
-                        //SINCRONIZAR EMAIL PROVIDERS
-                        SincronizarProvidersEmail(linhaLocal, cnx, pessoaEnderecoEletronico);
-
-                    }
-                    string auxLog = "Sincronização de Providers Realizada com Sucesso as " + DateTime.Now.ToString();
+                    EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [EscLocal] Erro Original: " + ex.Message, EventLogEntryType.Error);
                     LOGERRO l = new LOGERRO();
-                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 2, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
-
-                    cnx.Close();
+                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 1, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [EscLocal]", ex.Message, "", connectionStringVTMANAGER);
                 }
-            }
-            catch (Exception ex)
-            {
-                SetDataUltimaSincronizacaoProviders(dataHoraUltimaSincronizacaoProviders);
 
-                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Providers] Erro Original: " + ex.Message, EventLogEntryType.Error);
-                LOGERRO l = new LOGERRO();
-                l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 2, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [EscLocal]", ex.Message, "", connectionStringVTMANAGER);
-            }
-
-            //USERS
-            dataHoraUltimaSincronizacaoUsers = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoUsers"].Value));
-            try
-            {
-                if (PodeSincronizarUsers())
+                //ALUNO/CARTÃO
+                dataHoraUltimaSincronizacaoEscAlunoCartao = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoEscAlunoCartao"].Value));
+                try
                 {
-                    EventLog.WriteEntry("O Serviço " + ServiceName + " [Users] começou a ser executado ", EventLogEntryType.Information);
-                    SetDataUltimaSincronizacaoUsers(DateTime.Now);
-
-                    ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
-                    PESSOAENDERECO pessoaEndereco = new PESSOAENDERECO();
-                    PESSOATELEFONE pessoaTelefone = new PESSOATELEFONE();
-                    PESSOAENDERECOELETRONICO pessoaEnderecoEletronico = new PESSOAENDERECOELETRONICO();
-
-                    DsESCALUNOCARTAO.ESCALUNOCARTAODataTable dtAlunoCartao = new DsESCALUNOCARTAO.ESCALUNOCARTAODataTable();
-                    // Cards changed in VTMANAGER since the last sync are written to PRODATA
-                    // through SincronizarUsers and the address, phone and e-mail replacers.
-                    dtAlunoCartao = escAlunoCartao.GetAlunoCartao(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoUsers, idUsuario);
-
-                    OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
-                    cnx.Open();
-
-                    foreach (DsESCALUNOCARTAO.ESCALUNOCARTAORow linhaAlunoCartao in dtAlunoCartao.Rows)
+                    if (PodeSincronizarEscAlunoCartao())
                     {
-                        SincronizarUsers(linhaAlunoCartao, cnx, escAlunoCartao);
-                        SincronizarUsersEndereco(linhaAlunoCartao, cnx, pessoaEndereco);
-                        SincronizarUsersTelefone(linhaAlunoCartao, cnx, pessoaTelefone);
-                        SincronizarUsersEmail(linhaAlunoCartao, cnx, pessoaEnderecoEletronico);
+                        EventLog.WriteEntry("O Serviço " + ServiceName + " [Aluno/Cartão] começou a ser executado ", EventLogEntryType.Information);
+                        SetDataUltimaSincronizacaoEscAlunoCartao(DateTime.Now);
+
+                        ESCLOCAL escLocal = new ESCLOCAL();
+                        ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
+
+                        DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
+                        dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, null, null);
+
+                        OracleConnection cnx = new OracleConnection(connectionStringVTMANAGER);
+                        cnx.Open();
+
+                        foreach (DsESCLOCAL.ESCLOCALRow linhaLocal in dtLocal.Rows)
+                        { 
+                            //SINCRONIZAR ALUNOS/CARTÃO
+                            DsESCALUNOCARTAO.STUDENTS_CONSULTADataTable dtStudents = new DsESCALUNOCARTAO.STUDENTS_CONSULTADataTable();
+
+                            try
+                            {
+                                // If fetching one school's students fails, the timestamp is reset but
+                                // the loop goes on. That school is processed with an empty table, and
+                                // the next run covers its window again.
+                                dtStudents = escAlunoCartao.GetStudents(connectionStringPRODATA, linhaLocal.IDINTEGRACAO, dataHoraUltimaSincronizacaoEscAlunoCartao);
+                            }
+                            catch (Exception exx)
+                            {
+                                SetDataUltimaSincronizacaoEscAlunoCartao(dataHoraUltimaSincronizacaoEscAlunoCartao);
+                                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Aluno Cartão] Erro Original: " + exx.Message, EventLogEntryType.Error);
+                                string aux = "Provider: " + linhaLocal.IDINTEGRACAO;
+                                LOGERRO ll = new LOGERRO();
+                                ll.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Aluno/Cartão]", exx.Message, aux, connectionStringVTMANAGER);
+                            }
+
+                            foreach (DsESCALUNOCARTAO.STUDENTS_CONSULTARow linhaStudents in dtStudents.Rows)
+                            {
+                                /* INICIO SINCRONIZAR ALUNO */
+                                string retorno = string.Empty;
+                                if (SincronizarEscAlunoCartao(linhaStudents, cnx, escAlunoCartao, ref retorno))
+                                {
+                                    string[] retorna = retorno.Split(';');
+                                    decimal idPessoa = decimal.Parse(retorna[0]);
+
+                                    /* INÍCIO SINCRONIZAR ENDEREÇO */
+                                    SincronizarEnderecoUsuario(linhaStudents, cnx, idPessoa);
+                                    /* FIM SINCRONIZAR ENDEREÇO */
+
+                                    /* INÍCIO SINCRONIZAR TELEFONE PESSOA */
+                                    SincronizarTelefoneUsuario(linhaStudents, cnx, idPessoa);
+                                    /* FIM SINCRONIZAR TELEFONE PESSOA */
+
+                                    /* INÍCIO SINCRONIZAR E-MAIL PESSOA */
+                                    SincronizarMailUsuario(linhaStudents, cnx, idPessoa);
+                                    /* FIM SINCRONIZAR E-MAIL PESSOA */
+                                }
+                                /* FIM SINCRONIZAR ALUNO */
+                            }
+                        }
+
+                        string auxLog = "Sincronização de Alunos Realizada com Sucesso as " + DateTime.Now.ToString();
+                        LOGERRO l = new LOGERRO();
+                        l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+
+                        cnx.Close();
                     }
-                    
-                    string auxLog = "Sincronização de Users Realizada com Sucesso as " + DateTime.Now.ToString();
-                    LOGERRO l = new LOGERRO();
-                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 4, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
-
-                    cnx.Close();
                 }
-            }
-            catch (Exception ex)
-            {
-                SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
-
-                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Users] Erro Original: " + ex.Message, EventLogEntryType.Error);
-                LOGERRO l = new LOGERRO();
-                l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 4, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Users]", ex.Message, "", connectionStringVTMANAGER);
-            }
-
-            //SCHEDULE RESTR
-            dataHoraUltimaSincronizacaoScheduleRestr = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoScheduleRestr"].Value));
-            try
-            {
-                if (PodeSincronizarScheduleRestr())
+                catch (Exception ex)
                 {
-                    EventLog.WriteEntry("O Serviço " + ServiceName + " [EscLocal] começou a ser executado ", EventLogEntryType.Information);
-                    SetDataUltimaSincronizacaoScheduleRestr(DateTime.Now);
+                    SetDataUltimaSincronizacaoEscAlunoCartao(dataHoraUltimaSincronizacaoEscAlunoCartao);
 
-                    ESCTURMA escTurma = new ESCTURMA();
-                    ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
+                    EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Aluno Cartão] Erro Original: " + ex.Message, EventLogEntryType.Error);
+                    LOGERRO l = new LOGERRO();
+                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 3, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Aluno/Cartão]", ex.Message, "", connectionStringVTMANAGER);
+                }
 
-                    DsESCTURMA.ESCTURMADataTable dtTurma = new DsESCTURMA.ESCTURMADataTable();
-                    // Only classes whose timetable changed since the last sync are read. Every
-                    // card of those classes is pushed again, so its hour rules and daily limits
-                    // are rebuilt.
-                    dtTurma = escTurma.GetTurmaAlterada(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoScheduleRestr);
-
-                    DsESCALUNOCARTAO.ESCALUNOCARTAODataTable dtAlunoCartao = new DsESCALUNOCARTAO.ESCALUNOCARTAODataTable();
-                    OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
-                    cnx.Open();
-                    
-                    foreach (DsESCTURMA.ESCTURMARow linhaTurma in dtTurma.Rows)
+                //PROVIDERS
+                dataHoraUltimaSincronizacaoProviders = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoProviders"].Value));
+                try
+                {
+                    if (PodeSincronizarProviders())
                     {
-                        dtAlunoCartao = escAlunoCartao.GetAlunoCartaoByIDTurma(connectionStringVTMANAGER, linhaTurma.IDTURMA);
+                        EventLog.WriteEntry("O Serviço " + ServiceName + " [Providers] começou a ser executado ", EventLogEntryType.Information);
+                        SetDataUltimaSincronizacaoProviders(DateTime.Now);
+
+                        ESCLOCAL escLocal = new ESCLOCAL();
+                        PESSOAENDERECO pessoaEndereco = new PESSOAENDERECO();
+                        PESSOATELEFONE pessoaTelefone = new PESSOATELEFONE();
+                        PESSOAENDERECOELETRONICO pessoaEnderecoEletronico = new PESSOAENDERECOELETRONICO();
+                    
+                        DsESCLOCAL.ESCLOCALDataTable dtLocal = new DsESCLOCAL.ESCLOCALDataTable();
+                        // The reverse direction: schools changed in VTMANAGER by this user id since
+                        // the last sync are written to PRODATA, so the connection here is PRODATA.
+                        dtLocal = escLocal.GetEscLocal(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoProviders, idUsuario);
+
+                        OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
+                        cnx.Open();
+
+                        foreach (DsESCLOCAL.ESCLOCALRow linhaLocal in dtLocal.Rows)
+                        { 
+                            //SINCRONIZAR PROVIDERS
+                            SincronizarProviders(linhaLocal, cnx, escLocal);
+
+                            //SINCRONIZAR ENDEREÇO PROVIDERS
+                            SincronizarProvidersEndereco(linhaLocal, cnx, pessoaEndereco);
+
+                            //SINCRONIZAR TELEFONE PROVIDERS
+                            SincronizarProvidersTelefone(linhaLocal, cnx, pessoaTelefone);
+
+                            //SINCRONIZAR EMAIL PROVIDERS
+                            SincronizarProvidersEmail(linhaLocal, cnx, pessoaEnderecoEletronico);
+
+                        }
+                        string auxLog = "Sincronização de Providers Realizada com Sucesso as " + DateTime.Now.ToString();
+                        LOGERRO l = new LOGERRO();
+                        l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 2, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+
+                        cnx.Close();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    SetDataUltimaSincronizacaoProviders(dataHoraUltimaSincronizacaoProviders);
+
+                    EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Providers] Erro Original: " + ex.Message, EventLogEntryType.Error);
+                    LOGERRO l = new LOGERRO();
+                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 2, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [EscLocal]", ex.Message, "", connectionStringVTMANAGER);
+                }
+
+                //USERS
+                dataHoraUltimaSincronizacaoUsers = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoUsers"].Value));
+                try
+                {
+                    if (PodeSincronizarUsers())
+                    {
+                        EventLog.WriteEntry("O Serviço " + ServiceName + " [Users] começou a ser executado ", EventLogEntryType.Information);
+                        SetDataUltimaSincronizacaoUsers(DateTime.Now);
+
+                        ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
+                        PESSOAENDERECO pessoaEndereco = new PESSOAENDERECO();
+                        PESSOATELEFONE pessoaTelefone = new PESSOATELEFONE();
+                        PESSOAENDERECOELETRONICO pessoaEnderecoEletronico = new PESSOAENDERECOELETRONICO();
+
+                        DsESCALUNOCARTAO.ESCALUNOCARTAODataTable dtAlunoCartao = new DsESCALUNOCARTAO.ESCALUNOCARTAODataTable();
+                        // Cards changed in VTMANAGER since the last sync are written to PRODATA
+                        // through SincronizarUsers and the address, phone and e-mail replacers.
+                        dtAlunoCartao = escAlunoCartao.GetAlunoCartao(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoUsers, idUsuario);
+
+                        OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
+                        cnx.Open();
+
                         foreach (DsESCALUNOCARTAO.ESCALUNOCARTAORow linhaAlunoCartao in dtAlunoCartao.Rows)
                         {
                             SincronizarUsers(linhaAlunoCartao, cnx, escAlunoCartao);
+                            SincronizarUsersEndereco(linhaAlunoCartao, cnx, pessoaEndereco);
+                            SincronizarUsersTelefone(linhaAlunoCartao, cnx, pessoaTelefone);
+                            SincronizarUsersEmail(linhaAlunoCartao, cnx, pessoaEnderecoEletronico);
                         }
+                    
+                        string auxLog = "Sincronização de Users Realizada com Sucesso as " + DateTime.Now.ToString();
+                        LOGERRO l = new LOGERRO();
+                        l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 4, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+
+                        cnx.Close();
                     }
+                }
+                catch (Exception ex)
+                {
+                    SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
 
-                    string auxLog = "Sincronização de SheduleRestr Realizada com Sucesso as " + DateTime.Now.ToString();
+                    EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [Users] Erro Original: " + ex.Message, EventLogEntryType.Error);
                     LOGERRO l = new LOGERRO();
-                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 5, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 4, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [Users]", ex.Message, "", connectionStringVTMANAGER);
+                }
 
-                    cnx.Close();
+                //SCHEDULE RESTR
+                dataHoraUltimaSincronizacaoScheduleRestr = Convert.ToDateTime(Convert.ToString(cfg.AppSettings.Settings["dataHoraUltimaSincronizacaoScheduleRestr"].Value));
+                try
+                {
+                    if (PodeSincronizarScheduleRestr())
+                    {
+                        EventLog.WriteEntry("O Serviço " + ServiceName + " [EscLocal] começou a ser executado ", EventLogEntryType.Information);
+                        SetDataUltimaSincronizacaoScheduleRestr(DateTime.Now);
+
+                        ESCTURMA escTurma = new ESCTURMA();
+                        ESCALUNOCARTAO escAlunoCartao = new ESCALUNOCARTAO();
+
+                        DsESCTURMA.ESCTURMADataTable dtTurma = new DsESCTURMA.ESCTURMADataTable();
+                        // Only classes whose timetable changed since the last sync are read. Every
+                        // card of those classes is pushed again, so its hour rules and daily limits
+                        // are rebuilt.
+                        dtTurma = escTurma.GetTurmaAlterada(connectionStringVTMANAGER, dataHoraUltimaSincronizacaoScheduleRestr);
+
+                        DsESCALUNOCARTAO.ESCALUNOCARTAODataTable dtAlunoCartao = new DsESCALUNOCARTAO.ESCALUNOCARTAODataTable();
+                        OracleConnection cnx = new OracleConnection(connectionStringPRODATA);
+                        cnx.Open();
+                    
+                        foreach (DsESCTURMA.ESCTURMARow linhaTurma in dtTurma.Rows)
+                        {
+                            dtAlunoCartao = escAlunoCartao.GetAlunoCartaoByIDTurma(connectionStringVTMANAGER, linhaTurma.IDTURMA);
+                            foreach (DsESCALUNOCARTAO.ESCALUNOCARTAORow linhaAlunoCartao in dtAlunoCartao.Rows)
+                            {
+                                SincronizarUsers(linhaAlunoCartao, cnx, escAlunoCartao);
+                            }
+                        }
+
+                        string auxLog = "Sincronização de SheduleRestr Realizada com Sucesso as " + DateTime.Now.ToString();
+                        LOGERRO l = new LOGERRO();
+                        l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 5, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "Final da Sincronização", auxLog, "", connectionStringVTMANAGER);
+
+                        cnx.Close();
+                    }
+                }
+                catch (Exception ex)
+                {
+                    SetDataUltimaSincronizacaoScheduleRestr(dataHoraUltimaSincronizacaoScheduleRestr);
+
+                    EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [EscLocal] Erro Original: " + ex.Message, EventLogEntryType.Error);
+                    LOGERRO l = new LOGERRO();
+                    l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 5, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [ScheduleRestr]", ex.Message, "", connectionStringVTMANAGER);
                 }
             }
-            catch (Exception ex)
+            finally
             {
-                SetDataUltimaSincronizacaoScheduleRestr(dataHoraUltimaSincronizacaoScheduleRestr);
-
-                EventLog.WriteEntry("Ocorreu um erro no serviço " + ServiceName + " [EscLocal] Erro Original: " + ex.Message, EventLogEntryType.Error);
-                LOGERRO l = new LOGERRO();
-                l.Inserir(DateTime.Now, idEmpresa, idUsuario, "SN", 5, this.GetType().Assembly.GetName().Name, this.GetType().Assembly.GetName().Name, "OnElapsedTime [ScheduleRestr]", ex.Message, "", connectionStringVTMANAGER);
+                timer.Enabled = true;
             }
-
-            timer.Enabled = true;
         }
 
         /// <summary>
@@ -870,7 +874,9 @@ namespace Sincronizador
                     foreach (DsPESSOATELEFONE.PROVIDER_FONERow linhaProviderFone in dtProviderFone)
                     {
                         //PEGA O TELEFONE DE ACORDO COM O TIPO DE TELEFONE DA PRODATA (CONVERTE)
-                        DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, linhaProviderFone.TELEFONE, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaProviderFone.TIPO)));
+                        // The lookup uses the form the phone is stored in, formatted when it has 10 digits.
+                        string telefoneGravado = (linhaProviderFone.TELEFONE.Length == 10) ? string.Format("({0}) {1}-{2}", linhaProviderFone.TELEFONE.Substring(0, 2), linhaProviderFone.TELEFONE.Substring(2, 4), linhaProviderFone.TELEFONE.Substring(6, 4)) : linhaProviderFone.TELEFONE;
+                        DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, telefoneGravado, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaProviderFone.TIPO)));
 
                         if (linhaPessoaFone == null)
                         {
@@ -1191,12 +1197,16 @@ namespace Sincronizador
 
                         try
                         {
-                            // Only a plain 10-character value is split into a 2-digit area code
-                            // and an 8-digit number. Other values are sent whole with no area
-                            // code.
+                            // A plain 10-character value, or the 14-character "(11) 3333-4444"
+                            // form, is split into a 2-digit area code and an 8-digit number.
+                            // Other values are sent whole with no area code.
                             if (linhaPessoaTelefone.TELEFONE.Length == 10)
                             {
                                 ddd = Convert.ToDecimal((linhaPessoaTelefone.TELEFONE.Substring(0, 2)));
+                            }
+                            else if (linhaPessoaTelefone.TELEFONE.Length == 14)
+                            {
+                                ddd = Convert.ToDecimal((linhaPessoaTelefone.TELEFONE.Substring(1, 2)));
                             }
                         }
                         catch
@@ -1210,7 +1220,7 @@ namespace Sincronizador
                         else
                             seq = seq + seqFone;
 
-                        providerTelephonesTableAdapter.Insert(Convert.ToDecimal(drLocal.IDINTEGRACAO), tipoTelefone, seq.Value, ddd, (linhaPessoaTelefone.TELEFONE.Length == 10) ? linhaPessoaTelefone.TELEFONE.Substring(2, 8) : linhaPessoaTelefone.TELEFONE, "A", dataHoraAtual, nomeUsuarioProdata);
+                        providerTelephonesTableAdapter.Insert(Convert.ToDecimal(drLocal.IDINTEGRACAO), tipoTelefone, seq.Value, ddd, (linhaPessoaTelefone.TELEFONE.Length == 10) ? linhaPessoaTelefone.TELEFONE.Substring(2, 8) : (linhaPessoaTelefone.TELEFONE.Length == 14) ? linhaPessoaTelefone.TELEFONE.Substring(5, 9).Replace("-", "") : linhaPessoaTelefone.TELEFONE, "A", dataHoraAtual, nomeUsuarioProdata);
                     }
                 }
                 /* FINAL Inclui Telefone do Provider */
@@ -1557,7 +1567,9 @@ namespace Sincronizador
                     foreach (DsPESSOATELEFONE.USER_FONERow linhaUserFone in dtUserFone)
                     {
                         //PEGA O TELEFONE DE ACORDO COM O TIPO DE TELEFONE DA PRODATA (CONVERTE)
-                        DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, linhaUserFone.TELEFONE, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaUserFone.TIPO)));
+                        // The lookup uses the form the phone is stored in, formatted when it has 10 digits.
+                        string telefoneGravado = (linhaUserFone.TELEFONE.Length == 10) ? string.Format("({0}) {1}-{2}", linhaUserFone.TELEFONE.Substring(0, 2), linhaUserFone.TELEFONE.Substring(2, 4), linhaUserFone.TELEFONE.Substring(6, 4)) : linhaUserFone.TELEFONE;
+                        DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, telefoneGravado, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaUserFone.TIPO)));
 
                         if (linhaPessoaFone == null)
                         {
@@ -1962,6 +1974,7 @@ namespace Sincronizador
             catch (Exception ex)
             {
                 transaction.Rollback();
+                SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
 
                 string aux = "IdUsuario: " + drAlunoCartao.IDINTEGRACAOUSUARIO.ToString() + " | Nome Usuário: " + drAlunoCartao.NOMEPESSOA;
                 LOGERRO l = new LOGERRO();
@@ -2266,10 +2279,9 @@ namespace Sincronizador
                             seq = seqAdd;
                         else
                             seq = seq + seqAdd;
-                        // The postal code is stripped of its dash and cut to 8 characters, so
-                        // "12345-678" becomes "12345678". A stored value shorter than 8 characters
-                        // throws, and this user's address replacement is rolled back.
-                        userAddressesTableAdapter.Insert(Convert.ToDecimal(drAlunoCartao.IDINTEGRACAOUSUARIO), tipoEndereco, seq.Value, (linhaPessoaEndereco.IsUFNull()) ? ufPadrao : linhaPessoaEndereco.UF.ToUpper(), (linhaPessoaEndereco.IsLOGRADOURONull()) ? null : linhaPessoaEndereco.LOGRADOURO.ToUpper(), (linhaPessoaEndereco.IsNUMERONull()) ? null : linhaPessoaEndereco.NUMERO.ToUpper(), (linhaPessoaEndereco.IsCOMPLEMENTONull()) ? null : linhaPessoaEndereco.COMPLEMENTO.ToUpper(), (linhaPessoaEndereco.IsBAIRRONull()) ? null : linhaPessoaEndereco.BAIRRO.ToUpper(), (linhaPessoaEndereco.IsNOMEMUNICIPIONull()) ? null : linhaPessoaEndereco.NOMEMUNICIPIO.ToUpper(), (linhaPessoaEndereco.IsCEPNull()) ? null : linhaPessoaEndereco.CEP.Replace("-", "").Substring(0, 8), "A", dataHoraAtual, nomeUsuarioProdata);
+                        // The postal code is stripped of its dash and cut to at most 8 characters,
+                        // so "12345-678" becomes "12345678"; a shorter value is sent as it is.
+                        userAddressesTableAdapter.Insert(Convert.ToDecimal(drAlunoCartao.IDINTEGRACAOUSUARIO), tipoEndereco, seq.Value, (linhaPessoaEndereco.IsUFNull()) ? ufPadrao : linhaPessoaEndereco.UF.ToUpper(), (linhaPessoaEndereco.IsLOGRADOURONull()) ? null : linhaPessoaEndereco.LOGRADOURO.ToUpper(), (linhaPessoaEndereco.IsNUMERONull()) ? null : linhaPessoaEndereco.NUMERO.ToUpper(), (linhaPessoaEndereco.IsCOMPLEMENTONull()) ? null : linhaPessoaEndereco.COMPLEMENTO.ToUpper(), (linhaPessoaEndereco.IsBAIRRONull()) ? null : linhaPessoaEndereco.BAIRRO.ToUpper(), (linhaPessoaEndereco.IsNOMEMUNICIPIONull()) ? null : linhaPessoaEndereco.NOMEMUNICIPIO.ToUpper(), (linhaPessoaEndereco.IsCEPNull()) ? null : new string(linhaPessoaEndereco.CEP.Replace("-", "").Take(8).ToArray()), "A", dataHoraAtual, nomeUsuarioProdata);
                     }
                 }
 
@@ -2278,6 +2290,7 @@ namespace Sincronizador
             catch (Exception ex)
             {
                 transaction.Rollback();
+                SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
 
                 string aux = "IdUsuario: " + drAlunoCartao.IDINTEGRACAOUSUARIO.ToString() + " | Nome Usuário: " + drAlunoCartao.NOMEPESSOA;
                 LOGERRO l = new LOGERRO();
@@ -2327,6 +2340,10 @@ namespace Sincronizador
                             {
                                 ddd = Convert.ToDecimal((linhaPessoaTelefone.TELEFONE.Substring(0, 2)));
                             }
+                            else if (linhaPessoaTelefone.TELEFONE.Length == 14)
+                            {
+                                ddd = Convert.ToDecimal((linhaPessoaTelefone.TELEFONE.Substring(1, 2)));
+                            }
                         }
                         catch
                         {
@@ -2338,7 +2355,7 @@ namespace Sincronizador
                             seq = seqFone;
                         else
                             seq = seq + seqFone;
-                        userTelephonesTableAdapter.Insert(Convert.ToDecimal(drAlunoCartao.IDINTEGRACAOUSUARIO), tipoTelefone, seq.Value, ddd, (linhaPessoaTelefone.TELEFONE.Length == 10) ? linhaPessoaTelefone.TELEFONE.Substring(2, 8) : linhaPessoaTelefone.TELEFONE, "A", dataHoraAtual, nomeUsuarioProdata);
+                        userTelephonesTableAdapter.Insert(Convert.ToDecimal(drAlunoCartao.IDINTEGRACAOUSUARIO), tipoTelefone, seq.Value, ddd, (linhaPessoaTelefone.TELEFONE.Length == 10) ? linhaPessoaTelefone.TELEFONE.Substring(2, 8) : (linhaPessoaTelefone.TELEFONE.Length == 14) ? linhaPessoaTelefone.TELEFONE.Substring(5, 9).Replace("-", "") : linhaPessoaTelefone.TELEFONE, "A", dataHoraAtual, nomeUsuarioProdata);
                     }
                 }
                 /* FINAL Inclui Telefone do User */
@@ -2348,6 +2365,7 @@ namespace Sincronizador
             catch (Exception ex)
             {
                 transaction.Rollback();
+                SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
 
                 string aux = "IdUsuario: " + drAlunoCartao.IDINTEGRACAOUSUARIO.ToString() + " | Nome Usuario: " + drAlunoCartao.NOMEPESSOA;
                 LOGERRO l = new LOGERRO();
@@ -2402,6 +2420,7 @@ namespace Sincronizador
             catch (Exception ex)
             {
                 transaction.Rollback();
+                SetDataUltimaSincronizacaoUsers(dataHoraUltimaSincronizacaoUsers);
 
                 string aux = "IdUsuario: " + drAlunoCartao.IDINTEGRACAOUSUARIO.ToString() + " | Nome Usuario: " + drAlunoCartao.NOMEPESSOA;
                 LOGERRO l = new LOGERRO();

@@ -23,11 +23,13 @@ Public Class ConexionTests
         Assert.Equal("Server=db1;Port=5432;User Id=postgres;Password=x;Database=ventas;", ejemplo.ToString())
     End Sub
 
+    Private ReadOnly otraClave As String = New CadenaConexionPostgres With {
+        .HostPostgres = "127.0.0.1", .DataBasePostgres = "postgres", .PassPostgres = "otra"}.ToString()
+
     <Fact>
     Public Sub Conectarse_AceptaLaClaveYRechazaOtra()
         Assert.True(conexion.Conectarse(cadena))
-        Dim otraClave As New CadenaConexionPostgres With {.HostPostgres = "127.0.0.1", .DataBasePostgres = "postgres", .PassPostgres = "otra"}
-        Assert.False(conexion.Conectarse(otraClave.ToString()))
+        Assert.False(conexion.Conectarse(otraClave))
     End Sub
 
     <Fact>
@@ -39,6 +41,11 @@ Public Class ConexionTests
         Assert.False(conexion.LimpiarNull(cadena, "insert into prueba_sinc values (2); insert into no_existe values (1)"))
 
         Assert.Equal(1L, Filas())
+        Assert.Contains("Cls_Conexion | LimpiarNull", File.ReadAllText(registro))
+        File.Delete(registro)
+
+        ' A connection that can't open is logged and answered False too.
+        Assert.False(conexion.LimpiarNull(otraClave, "insert into prueba_sinc values (3)"))
         Assert.Contains("Cls_Conexion | LimpiarNull", File.ReadAllText(registro))
     End Sub
 

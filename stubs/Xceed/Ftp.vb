@@ -58,8 +58,8 @@ Public Class FtpFolder
         End Get
     End Property
 
-    Public Sub CreateFolder(carpeta As String)
-        conexion.Pedir(carpeta, WebRequestMethods.Ftp.MakeDirectory).GetResponse().Close()
+    Public Sub Create()
+        conexion.Pedir(nombre, WebRequestMethods.Ftp.MakeDirectory).GetResponse().Close()
     End Sub
 
     ' FTP's upload replaces a file of the same name; MainWindow only copies with overwrite on.

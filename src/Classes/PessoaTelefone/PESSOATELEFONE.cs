@@ -148,6 +148,7 @@ namespace Sincronizador.Classes.PessoaTelefone
                 
                 // Recuperar o Ultimo SeqNbr cadastrado
                 Sincronizador.Classes.PessoaTelefone.DsPESSOATELEFONETableAdapters.PROVIDERTELEPHONESTableAdapter pt = new Classes.PessoaTelefone.DsPESSOATELEFONETableAdapters.PROVIDERTELEPHONESTableAdapter();
+                pt.Connection = cnx; pt.Transaction = tran;
                 
                 // TIPO holds the VTManager type and is stored as the configured Prodata type id.
                 int tipoTelefoneVTManager = GetTipoTelefoneDeVTManagerParaProdata(Convert.ToInt32(dr.TIPO));
@@ -173,10 +174,9 @@ namespace Sincronizador.Classes.PessoaTelefone
                 // The sequence is one past the highest existing value, or 1 when the provider has
                 // none (for example, last 7 gives 8).
                 decimal seqNbr = ultimaSeq.HasValue ? ultimaSeq.Value + count : count;
-                // When TELEFONE is not 14 characters, Substring(5, 9) needs at least 14
-                // characters, so a shorter value throws and the whole call fails. For a
-                // 15-character value, the number is characters 5 to 13 with dashes removed.
-                ptEdit.Insert(idProvider, tipoTelefoneVTManager, seqNbr, areaCode, (dr.TELEFONE.Length == 14) ? dr.TELEFONE.Replace("-", "") : dr.TELEFONE.Substring(5, 9).Replace("-", ""), "A", dataAcao, nomeUsuarioAcao);
+                // A 14-character "(11) 3333-4444" value gives the number from characters 5 to 13
+                // with the dash removed; any other value is sent whole with dashes removed.
+                ptEdit.Insert(idProvider, tipoTelefoneVTManager, seqNbr, areaCode, (dr.TELEFONE.Length == 14) ? dr.TELEFONE.Substring(5, 9).Replace("-", "") : dr.TELEFONE.Replace("-", ""), "A", dataAcao, nomeUsuarioAcao);
             }
             catch (Exception ex)
             {
