@@ -874,7 +874,8 @@ namespace Sincronizador
                     foreach (DsPESSOATELEFONE.PROVIDER_FONERow linhaProviderFone in dtProviderFone)
                     {
                         //PEGA O TELEFONE DE ACORDO COM O TIPO DE TELEFONE DA PRODATA (CONVERTE)
-                        // The lookup uses the form the phone is stored in, formatted when it has 10 digits.
+                        // A 10-digit phone is stored formatted as area code plus 4+4 digits, so
+                        // "1133334444" becomes "(11) 3333-4444"; the lookup uses that stored form.
                         string telefoneGravado = (linhaProviderFone.TELEFONE.Length == 10) ? string.Format("({0}) {1}-{2}", linhaProviderFone.TELEFONE.Substring(0, 2), linhaProviderFone.TELEFONE.Substring(2, 4), linhaProviderFone.TELEFONE.Substring(6, 4)) : linhaProviderFone.TELEFONE;
                         DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, telefoneGravado, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaProviderFone.TIPO)));
 
@@ -886,16 +887,7 @@ namespace Sincronizador
                             linhaPessoaFone.SetIDPESSOAENDERECONull();
                             linhaPessoaFone.SITUACAO = 1;
                             linhaPessoaFone.TIPO = pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaProviderFone.TIPO.ToString()));
-                            // A 10-digit phone is formatted as area code plus 4+4 digits, so
-                            // "1133334444" becomes "(11) 3333-4444".
-                            if (linhaProviderFone.TELEFONE.Length == 10)
-                            {
-                                linhaPessoaFone.TELEFONE = string.Format("({0}) {1}-{2}", linhaProviderFone.TELEFONE.Substring(0, 2), linhaProviderFone.TELEFONE.Substring(2, 4), linhaProviderFone.TELEFONE.Substring(6, 4));
-                            }
-                            else
-                            {
-                                linhaPessoaFone.TELEFONE = linhaProviderFone.TELEFONE;
-                            }
+                            linhaPessoaFone.TELEFONE = telefoneGravado;
 
                             dtPessoaFone.AddPESSOATELEFONERow(linhaPessoaFone);
                         }
@@ -1567,7 +1559,8 @@ namespace Sincronizador
                     foreach (DsPESSOATELEFONE.USER_FONERow linhaUserFone in dtUserFone)
                     {
                         //PEGA O TELEFONE DE ACORDO COM O TIPO DE TELEFONE DA PRODATA (CONVERTE)
-                        // The lookup uses the form the phone is stored in, formatted when it has 10 digits.
+                        // A 10-digit phone is stored formatted as area code plus 4+4 digits, so
+                        // "1133334444" becomes "(11) 3333-4444"; the lookup uses that stored form.
                         string telefoneGravado = (linhaUserFone.TELEFONE.Length == 10) ? string.Format("({0}) {1}-{2}", linhaUserFone.TELEFONE.Substring(0, 2), linhaUserFone.TELEFONE.Substring(2, 4), linhaUserFone.TELEFONE.Substring(6, 4)) : linhaUserFone.TELEFONE;
                         DsPESSOATELEFONE.PESSOATELEFONERow linhaPessoaFone = dtPessoaFone.FindByIDPESSOATELEFONETIPO(idPessoa, telefoneGravado, pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaUserFone.TIPO)));
 
@@ -1579,14 +1572,7 @@ namespace Sincronizador
                             linhaPessoaFone.SetIDPESSOAENDERECONull();
                             linhaPessoaFone.SITUACAO = 1;
                             linhaPessoaFone.TIPO = pessoaTelefone.GetTipoTelefoneDeProdataParaVTManager(Convert.ToInt32(linhaUserFone.TIPO));
-                            if (linhaUserFone.TELEFONE.Length == 10)
-                            {
-                                linhaPessoaFone.TELEFONE = string.Format("({0}) {1}-{2}", linhaUserFone.TELEFONE.Substring(0, 2), linhaUserFone.TELEFONE.Substring(2, 4), linhaUserFone.TELEFONE.Substring(6, 4));
-                            }
-                            else
-                            {
-                                linhaPessoaFone.TELEFONE = linhaUserFone.TELEFONE;
-                            }
+                            linhaPessoaFone.TELEFONE = telefoneGravado;
 
                             dtPessoaFone.AddPESSOATELEFONERow(linhaPessoaFone);
                         }
