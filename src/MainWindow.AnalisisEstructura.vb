@@ -71,7 +71,7 @@ Partial Public Class MainWindow
                                 Dim idCloud As Long = DR("id")
                                 Dim RowsIdeal() As DataRow
                                 If DTIdeal Is Nothing Then
-                                    GoTo ingrearDatos
+                                    GoTo ingresarDatos
                                 Else
                                     ' An empty local table leaves RowsIdeal as Nothing, so the
                                     ' check below fails and the row falls through to insertion.
@@ -202,7 +202,7 @@ Partial Public Class MainWindow
                                         GoTo FinBusqueda
 
                                     End If
-ingrearDatos:
+ingresarDatos:
                                     ' Looks the row up again by id in the cloud table to read its
                                     ' field values.
                                     Dim RowCloud() As DataRow = DTCloud.Select("id in (" & idCloud & ")")

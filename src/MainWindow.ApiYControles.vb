@@ -38,7 +38,7 @@ Namespace Sincronizador
 80:
             Catch ex As Exception
 90:
-                mod_errores.SaveError("Sincronizador", "MainWindows", "ObtenerTablasDatos", "Sub", "Nothing", Err().Erl, ex, "")
+                mod_errores.SaveError("Sincronizador", "MainWindow", "ObtenerTablasSincAbajo", "Sub", "Nothing", Err().Erl, ex, "")
 100:
 
             End Try
@@ -107,7 +107,7 @@ Namespace Sincronizador
 270:
             Catch ex As Exception
 280:
-                mod_errores.SaveError("Sincronizador", "MainWindows", "ObtenerTablasDatos", "Sub", "Nothing", Err().Erl, ex, "")
+                mod_errores.SaveError("Sincronizador", "MainWindow", "ObtenerTablasDatos", "Sub", "Nothing", Err().Erl, ex, "")
 290:
 
             End Try
@@ -169,7 +169,7 @@ Namespace Sincronizador
                 Return responseFromServer
             Catch ex As Exception
 230:
-                mod_errores.SaveError("AlritixNet", "windows_ctrSincronizarDatos", "Api", "Function", "System.String", Err().Erl, ex, "")
+                mod_errores.SaveError("AlritixNet", "MainWindow", "ApiConf", "Function", "System.String", Err().Erl, ex, "")
 240:
                 Return Nothing
             End Try
@@ -221,7 +221,7 @@ Namespace Sincronizador
                 Return responseFromServer
             Catch ex As Exception
 180:
-                mod_errores.SaveError("AlritixNet", "windows_ctrSincronizarDatos", "Api", "Function", "System.String", Err().Erl, ex, "")
+                mod_errores.SaveError("AlritixNet", "MainWindow", "Api", "Function", "System.String", Err().Erl, ex, "")
 190:
                 Return Nothing
             End Try

@@ -31,7 +31,7 @@ Partial Public Class MainWindow
     Private Sub SincronizadorDeBackUp()
         ' Only the last line of hora.bkup is kept. An empty file leaves the default date, which is
         ' before the window, so the timer is not started.
-        Dim timer_api_actual_fecha As Date
+        Dim fecha_ultima_copia As Date
 10:     Try
 20:         Dim hora_inicio As String = Now.ToString("yyyy-MM-dd") & " " & backup_hora_inicio.Hours.ToString("00") & ":" & backup_hora_inicio.Minutes.ToString("00") & ":" & backup_hora_inicio.Seconds.ToString("00")
 30:         Dim hii As Date = hora_inicio
@@ -44,11 +44,11 @@ Partial Public Class MainWindow
 100:            Dim lector As System.IO.TextReader
 110:            lector = New StreamReader(sArchivoTxt)
 120:            Do Until Not True
-130:                Dim timer_api_actual As String = lector.ReadLine()
-140:                If timer_api_actual Is Nothing Then
+130:                Dim linea_hora As String = lector.ReadLine()
+140:                If linea_hora Is Nothing Then
 150:                    Exit Do
                     End If
-170:                timer_api_actual_fecha = timer_api_actual
+170:                fecha_ultima_copia = linea_hora
 180:
 190:
                 Loop
@@ -56,27 +56,27 @@ Partial Public Class MainWindow
 210:            lector = Nothing
 220:
             Else
-230:            timer_api_actual_fecha = horaActual.AddHours(-backup_horas).AddMinutes(-1)
+230:            fecha_ultima_copia = horaActual.AddHours(-backup_horas).AddMinutes(-1)
 240:            Dim txt = New StringBuilder
-250:            txt.AppendLine(timer_api_actual_fecha)
+250:            txt.AppendLine(fecha_ultima_copia)
 260:            Dim escritor As System.IO.TextWriter = New StreamWriter(sArchivoTxt)
 270:            escritor.Write(txt.ToString())
 280:            escritor.Flush()
 290:            escritor.Close()
 300:
             End If
-310:        If Not (timer_api_actual_fecha < hii OrElse timer_api_actual_fecha > hif) Then
-320:            Dim nuevoIntervaloTimerApi As Double = Now.Subtract(timer_api_actual_fecha).TotalHours
-330:            Dim timer_api_int As Double = backup_horas - nuevoIntervaloTimerApi
-340:            If timer_api_int < 0 Then
+310:        If Not (fecha_ultima_copia < hii OrElse fecha_ultima_copia > hif) Then
+320:            Dim horasDesdeUltimaCopia As Double = Now.Subtract(fecha_ultima_copia).TotalHours
+330:            Dim horasRestantes As Double = backup_horas - horasDesdeUltimaCopia
+340:            If horasRestantes < 0 Then
 350:                TimerBackUp.Interval = TimeSpan.FromMinutes(0.5)
 360:
                 Else
-370:                If timer_api_int > backup_horas Then
+370:                If horasRestantes > backup_horas Then
 380:                    TimerBackUp.Interval = TimeSpan.FromHours(backup_horas)
 390:
                     Else
-400:                    TimerBackUp.Interval = TimeSpan.FromHours(timer_api_int)
+400:                    TimerBackUp.Interval = TimeSpan.FromHours(horasRestantes)
 410:
                     End If
 420:
@@ -109,7 +109,7 @@ Partial Public Class MainWindow
 100:        Dim accion = EjecutarBatSeguridad.Split("|")
 110:        Return accion(0)
         Catch ex As Exception
-130:        SaveError("Sincronizador", "MainWindow", "EjecutarApi1", "Sub", "", Err().Erl.ToString(), ex, "")
+130:        SaveError("Sincronizador", "MainWindow", "RealizarCopiaSeguridad", "Function", "", Err().Erl.ToString(), ex, "")
 140:        Return False
         End Try
     End Function
@@ -167,7 +167,7 @@ Partial Public Class MainWindow
 110:        procBackUp.Close()
 120:        Return "True|Creaccion de Base Correcta"
         Catch ex As Exception
-140:        SaveError("AlritixNet", "windowInicializarBase", "EjecutarCreateDataBase", "Function", "System.String", Err().Erl, ex, "")
+140:        SaveError("AlritixNet", "MainWindow", "EjecutarBatSeguridad", "Function", "System.String", Err().Erl, ex, "")
 150:        Return ("False|Error al Crear Base:" + If(ex.InnerException, ex).ToString())
         End Try
     End Function
@@ -188,7 +188,7 @@ Partial Public Class MainWindow
             End If
 80:
         Catch ex As Exception
-90:         SaveError("Sincronizador", "MainWindow", "myProcess_Exited", "Sub", "", Err().Erl.ToString(), ex, "")
+90:         SaveError("Sincronizador", "MainWindow", "procBackUp_Exited", "Sub", "", Err().Erl.ToString(), ex, "")
 100:
         End Try
     End Sub
@@ -339,24 +339,24 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub BgAPI_DoWork(sender As Object, e As DoWorkEventArgs) Handles BgAPI.DoWork
         Try
-            Dim rpta = BusarApiEjecutar(ApiList.RespaldoDeBase).Split("|")
+            Dim rpta = BuscarApiEjecutar(ApiList.RespaldoDeBase).Split("|")
             ' A flag that is not a Boolean string throws here, and the remaining command kinds are
             ' skipped for this poll.
             If rpta(0) Then
                 BgAPI.ReportProgress(0, rpta(1))
-                Dim escritor As String()
+                Dim campos As String()
                 Dim Id_Api As Long
                 Dim Activa As Boolean
                 Dim Comando As String
                 Dim Id_Barra_Cajas As Long
-                escritor = rpta(2).Split("ø")
-                Id_Api = CType(escritor(0), Long)
-                Activa = CType(escritor(1), Boolean)
-                Comando = escritor(2)
+                campos = rpta(2).Split("ø")
+                Id_Api = CType(campos(0), Long)
+                Activa = CType(campos(1), Boolean)
+                Comando = campos(2)
                 ' A missing or non-numeric fourth field gives terminal 0, which only matches a
                 ' terminal whose own id is 0.
                 Try
-                    Id_Barra_Cajas = CType(escritor(3), Long)
+                    Id_Barra_Cajas = CType(campos(3), Long)
                 Catch ex As Exception
                     Id_Barra_Cajas = 0
                 End Try
@@ -366,12 +366,12 @@ Partial Public Class MainWindow
                 ElseIf Id_Api = 1 And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro local ")
                 Else
-                    Dim escritorApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
-                    Dim Rpta1 = VerificarEjecucionDelApi(escritorApi).Split("|")
+                    Dim comandoApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
+                    Dim Rpta1 = VerificarEjecucionDelApi(comandoApi).Split("|")
                     If Rpta1(0) = True Then
                         BgAPI.ReportProgress(50, Rpta1(1))
                         ' Esta informacion y actualizacion no se esta usando pero se debe dejar porque es importante para futuras versiones
-                        EjecutarApi1(escritorApi)
+                        EjecutarApi1(comandoApi)
                     Else
                         BgAPI.ReportProgress(0, Rpta1(1))
                     End If
@@ -379,19 +379,19 @@ Partial Public Class MainWindow
             Else
                 BgAPI.ReportProgress(0, rpta(1))
             End If
-            Dim rptaIUAPI = BusarApiEjecutar(ApiList.InsertUpdateEnBase).Split("|")
+            Dim rptaIUAPI = BuscarApiEjecutar(ApiList.InsertUpdateEnBase).Split("|")
             If rptaIUAPI(0) Then
-                Dim escritor As String()
+                Dim campos As String()
                 Dim Id_Api As Long
                 Dim Activa As Boolean
                 Dim Comando As String
                 Dim id_barra As Long
-                escritor = rptaIUAPI(2).Split("ø")
-                Id_Api = CType(escritor(0), Long)
-                Activa = CType(escritor(1), Boolean)
-                Comando = escritor(2)
+                campos = rptaIUAPI(2).Split("ø")
+                Id_Api = CType(campos(0), Long)
+                Activa = CType(campos(1), Boolean)
+                Comando = campos(2)
                 Try
-                    id_barra = CType(escritor(3), Long)
+                    id_barra = CType(campos(3), Long)
                 Catch ex As Exception
                     id_barra = 0
                 End Try
@@ -401,29 +401,29 @@ Partial Public Class MainWindow
                 Else
                     ' Activa is already True at this point. This also requires the raw text to
                     ' read "true" in any letter case.
-                    If escritor(1).ToString.ToLower = "true" Then
-                        Dim escritorApi As New clsApi(Id_Api, Comando, Activa, id_barra)
-                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(escritorApi.Id_Api))
-                        Dim RptaApi2 = EjecutarApi2(escritorApi)
+                    If campos(1).ToString.ToLower = "true" Then
+                        Dim comandoApi As New clsApi(Id_Api, Comando, Activa, id_barra)
+                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
+                        Dim RptaApi2 = EjecutarApi2(comandoApi)
                         BgAPI.ReportProgress(100, RptaApi2)
                     End If
                 End If
             Else
                 BgAPI.ReportProgress(0, rptaIUAPI(1))
             End If
-            Dim rpta2 = BusarApiEjecutar(ApiList.SQLEnBase).Split("|")
+            Dim rpta2 = BuscarApiEjecutar(ApiList.SQLEnBase).Split("|")
             If rpta2(0) Then
-                Dim escritor As String()
+                Dim campos As String()
                 Dim Id_Api As Long
                 Dim Activa As Boolean
                 Dim Comando As String
                 Dim Id_Barra_Cajas As Long
-                escritor = rpta2(2).Split("ø")
-                Id_Api = CType(escritor(0), Long)
-                Activa = CType(escritor(1), Boolean)
-                Comando = escritor(2)
+                campos = rpta2(2).Split("ø")
+                Id_Api = CType(campos(0), Long)
+                Activa = CType(campos(1), Boolean)
+                Comando = campos(2)
                 Try
-                    Id_Barra_Cajas = CType(escritor(3), Long)
+                    Id_Barra_Cajas = CType(campos(3), Long)
                 Catch ex As Exception
                     Id_Barra_Cajas = 0
                 End Try
@@ -431,10 +431,10 @@ Partial Public Class MainWindow
                 ElseIf Id_Api = 3 And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro Terminal ")
                 Else
-                    If escritor(1).ToString.ToLower = "true" Then
-                        Dim escritorApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
-                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(escritorApi.Id_Api))
-                        Dim Rpta3 As String = EjecutarApi3(escritorApi)
+                    If campos(1).ToString.ToLower = "true" Then
+                        Dim comandoApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
+                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
+                        Dim Rpta3 As String = EjecutarApi3(comandoApi)
                         BgAPI.ReportProgress(100, Rpta3)
                     End If
                 End If
@@ -451,12 +451,12 @@ Partial Public Class MainWindow
     ''' <summary>
     ''' A Nothing UserState becomes an empty string.
     ''' </summary>
-    Private Sub BgAPI1_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles BgAPI.ProgressChanged
+    Private Sub BgAPI_ProgressChanged(sender As Object, e As ProgressChangedEventArgs) Handles BgAPI.ProgressChanged
         Try
 10:         Dim datos As String = Convert.ToString(e.UserState)
 20:         agregarlineaAPI(datos, e.ProgressPercentage)
         Catch ex As Exception
-            SaveError("Sincronizador", "MainWindow", "BgAPI1_ProgressChanged", "Sub", "", Err().Erl.ToString(), ex, "")
+            SaveError("Sincronizador", "MainWindow", "BgAPI_ProgressChanged", "Sub", "", Err().Erl.ToString(), ex, "")
         End Try
     End Sub
 
@@ -478,7 +478,7 @@ Partial Public Class MainWindow
     ''' Asks the cloud for the pending command of this kind for the company. The answer comes back as
     ''' it is ("flag|message|payload"); with no answer it is "False|message|".
     ''' </summary>
-    Private Function BusarApiEjecutar(ByVal tipo As ApiList) As String
+    Private Function BuscarApiEjecutar(ByVal tipo As ApiList) As String
         Try
 10:         Dim respuesta As String = Api("id=20&idempresa=" & numemp & "&tipo=" & CInt(tipo))
 20:         If String.IsNullOrEmpty(respuesta) Then
@@ -486,7 +486,7 @@ Partial Public Class MainWindow
             End If
 40:         Return respuesta
         Catch ex As Exception
-            SaveError("Sincronizador", "MainWindow", "BusarApiEjecutar", "Function", "System.String", Err().Erl.ToString(), ex, "")
+            SaveError("Sincronizador", "MainWindow", "BuscarApiEjecutar", "Function", "System.String", Err().Erl.ToString(), ex, "")
             Return "False|Error al consultar el API " & tipo.ToString() & "|"
         End Try
     End Function

@@ -70,7 +70,7 @@ Partial Public Class MainWindow
                         CodError = 170
                         CargaHalSincronizacion()
                         CodError = 180
-                        sincronizador()
+                        UbicarServidor()
 
                         CodError = 190
                         ' An empty link1 after these calls only skips this table. The loop goes on

@@ -286,7 +286,7 @@ Partial Public Class MainWindow
     ''' otherwise inserts (tp=i). Failure is recognised only by the text "Error en la consulta",
     ''' compared case-insensitively.
     ''' </summary>
-    Private Function InsertarActualizar_RegistroArribar(idabajo As Long, idLocal As Long, idConfiguracionLocalUnica As Long, valor As String) As Boolean
+    Private Function InsertarActualizar_RegistroArriba(idabajo As Long, idLocal As Long, idConfiguracionLocalUnica As Long, valor As String) As Boolean
         Try
             Dim res As DataSet
             Dim resp As String
@@ -320,7 +320,7 @@ Partial Public Class MainWindow
             End If
 
         Catch ex As Exception
-            SaveError("Sincronizador", "MainWindow", "InsertarActualizar_RegistroArribar", "Function", "System.Boolean", Err.Erl.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "InsertarActualizar_RegistroArriba", "Function", "System.Boolean", Err.Erl.ToString, ex, "")
             Return False
         End Try
     End Function

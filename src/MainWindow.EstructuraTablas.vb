@@ -269,10 +269,10 @@ Partial Public Class MainWindow
 10:         Dim strRes = ApiConf("id=8&ne=" + numemp + "&t=id_barras_cajas")
 20:         Dim ds As DataSet = jsonadataset(strRes)
 30:         Dim dtTablasSincro = ds.Tables(0)
-40:         ListaIdBarrras.Clear()
+40:         ListaIdBarras.Clear()
 50:         For Each row In dtTablasSincro.Rows
 60:             Dim id = row("id")
-70:             ListaIdBarrras.Add(id)
+70:             ListaIdBarras.Add(id)
 80:         Next
         Catch ex As Exception
             SaveError("Sincronizador", "MainWindow", "ObtenerTablaidBarras", "Sub", "", Err.Erl.ToString, ex, "")
@@ -309,7 +309,7 @@ Partial Public Class MainWindow
 30:         Dim ds As DataSet = jsonadataset(r)
 40:         Return ds
         Catch ex As Exception
-60:         SaveError("Sincronizador", "MainWindows", "ObtjenerDsTabla", "Function", "System.Data.DataSet", Err.Erl.ToString, ex, "")
+60:         SaveError("Sincronizador", "MainWindow", "ObtenerDsTabla", "Function", "System.Data.DataSet", Err.Erl.ToString, ex, "")
 70:         Return Nothing
         End Try
     End Function

@@ -42,7 +42,7 @@ Partial Public Class MainWindow
 
 100:        End If
 110:    Catch ex As Exception
-120:        SaveError("AlritixNet", "Application", "cargawingen", "Sub", "", Err.Erl, ex, "")
+120:        SaveError("AlritixNet", "MainWindow", "cargawingenser", "Sub", "", Err.Erl, ex, "")
 130:    End Try
     End Sub
 
@@ -449,7 +449,7 @@ Partial Public Class MainWindow
     ''' running. The timer is stopped only when a run starts. If the worker is busy, the timer keeps
     ''' running and tries again in 30 seconds.
     ''' </summary>
-    Private Sub TimerAppi_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerApi.Tick
+    Private Sub TimerApi_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TimerApi.Tick
 
         Try
 10:         If Not BgAPI.IsBusy Then
@@ -465,7 +465,7 @@ Partial Public Class MainWindow
 
 
         Catch ex As Exception
-            SaveError("Sincronizador", "MainWindow", "TimerAppi_Tick", "Sub", "", Err.Erl.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "TimerApi_Tick", "Sub", "", Err.Erl.ToString, ex, "")
         End Try
     End Sub
 
@@ -520,7 +520,7 @@ Partial Public Class MainWindow
 130:            BgSubir.ReportProgress(52, cadena)
 140:            For Each Row As DataRow In ds.Tables(0).Rows
 150:                CargaHalSincronizacion()
-160:                sincronizador()
+160:                UbicarServidor()
 170:                If link1 = "" Then
 180:                    BgSubir.ReportProgress(60, "Terminal Desactivado:" & Row.Item(1).ToString())
 190:                Else

@@ -55,15 +55,15 @@ Partial Public Class MainWindow
 50:             Me.lineasAPI = 0
 60:         End If
 
-70:         Dim paragrafoerror As New Paragraph(New Run(Me.lineasAPI.ToString + ":" + DateTime.Now.ToString + ": " + nuevalinea))
+70:         Dim parrafo As New Paragraph(New Run(Me.lineasAPI.ToString + ":" + DateTime.Now.ToString + ": " + nuevalinea))
 
 80:         If Estado = 50 Then
-90:             paragrafoerror.Background = Brushes.Green
+90:             parrafo.Background = Brushes.Green
 100:        Else
-110:            paragrafoerror.Background = Brushes.White
+110:            parrafo.Background = Brushes.White
 120:        End If
 
-130:        myFlowAPI.Blocks.Add(paragrafoerror)
+130:        myFlowAPI.Blocks.Add(parrafo)
 
 140:        log_api.CaretPosition = log_api.Document.ContentEnd
 150:        log_api.ScrollToEnd()
@@ -89,7 +89,7 @@ Partial Public Class MainWindow
 20:         CargaHalSincronizacion()
 
 
-30:         sincronizador()
+30:         UbicarServidor()
 
 40:         If link1 = "" Then
 50:             BgPing.ReportProgress(30, "Terminal Desactivado:")
@@ -165,7 +165,7 @@ Partial Public Class MainWindow
 
 20:         CargaHalSincronizacion()
 
-30:         sincronizador()
+30:         UbicarServidor()
 
 40:         If link1 = "" Then
 50:             BgIdeal.ReportProgress(30, "Terminal Desactivado:")
@@ -440,7 +440,7 @@ Partial Public Class MainWindow
             vError = 40
             Dim puerto As String = "21"
             vError = 50
-            Dim path As String = "descargas"
+            Dim usuario As String = "descargas"
             vError = 60
             Dim mixmldoc As New Xml.XmlDocument
             mixmldoc.Load(AppDomain.CurrentDomain.BaseDirectory & "servicio.xml")
@@ -453,7 +453,7 @@ Partial Public Class MainWindow
             sourceFolder = New DiskFolder(Environment.CurrentDirectory + "\backup\")
 
             vError = 100
-            ftp = New FtpConnection(servidor, puerto, path, password)
+            ftp = New FtpConnection(servidor, puerto, usuario, password)
 
 
             vError = 110

@@ -32,7 +32,7 @@ Partial Public Class MainWindow
     Dim ListaTablasAbajo As New List(Of String)
     Dim ListaTablasSincAbajo As New List(Of String)
     Dim ListaTablasSoloArriba As New List(Of String)
-    Dim ListaIdBarrras As New List(Of String)
+    Dim ListaIdBarras As New List(Of String)
 
     Dim ListaTablasDatos As New List(Of EstructuraDatosBasicos)
 
@@ -152,7 +152,7 @@ Partial Public Class MainWindow
     ''' after a full read, so on failure it keeps its earlier value, which is "" until the first
     ''' success.
     ''' </summary>
-    Private Sub sincronizador()
+    Private Sub UbicarServidor()
         Dim return_value, dns As String
         Dim request As WebRequest
         Dim loResponse As WebResponse
@@ -180,7 +180,7 @@ Partial Public Class MainWindow
 120:
         Catch ex As Exception
 130:
-            SaveError("Sincronizador", "MainWindow", "sincronizador", "Sub", "", Err.Erl.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "UbicarServidor", "Sub", "", Err.Erl.ToString, ex, "")
 140:
         End Try
     End Sub
