@@ -314,57 +314,57 @@ Namespace Sincronizador
                 myparagraph.Foreground = System.Windows.Media.Brushes.Black
 150:
                 ' The branches are checked in order, so a code in two branches takes the first
-                ' one. Estado 19 always turns green, and the white branch below applies to 10
-                ' only.
-                If Estado = 2 Or Estado = 16 Then
+                ' one. DatoConfiguracionCorrecta always turns green, and the white branch below
+                ' applies to EstructuraTablaCorrecta only.
+                If Estado = EstadoSincronizacion.CampoNoExiste Or Estado = EstadoSincronizacion.Registro_Insertando Then
 160:
                     myparagraph.Background = System.Windows.Media.Brushes.LightSalmon
 170:
-                ElseIf Estado = 3 Then
+                ElseIf Estado = EstadoSincronizacion.TablaNoExiste Then
 180:
                     myparagraph.Background = System.Windows.Media.Brushes.Orange
 190:
-                ElseIf Estado = 5 Or Estado = 12 Or Estado = 14 Or Estado = 17 Or Estado = 19 Then
+                ElseIf Estado = EstadoSincronizacion.CamposCreados Or Estado = EstadoSincronizacion.ActualizacionDatoCorrecta Or Estado = EstadoSincronizacion.InsercionDeDatoCorrecta Or Estado = EstadoSincronizacion.REgistro_InsertadoCorrecatamenta Or Estado = EstadoSincronizacion.DatoConfiguracionCorrecta Then
 200:
                     myparagraph.Background = System.Windows.Media.Brushes.Green
 210:
                     myparagraph.Foreground = System.Windows.Media.Brushes.White
 220:
-                ElseIf Estado = 6 Or Estado = 13 Or Estado = 15 Or Estado = 18 Or Estado = 23 Then
+                ElseIf Estado = EstadoSincronizacion.ErrorAlCrearCampos Or Estado = EstadoSincronizacion.ErrorAlActualizarDato Or Estado = EstadoSincronizacion.ErrorAlInsertarDato Or Estado = EstadoSincronizacion.Registro_ErrorAlInsertarCampoEnRegistro Or Estado = EstadoSincronizacion.DatoConfiguracionErrorAlCrearlo Then
 230:
                     myparagraph.Background = System.Windows.Media.Brushes.Red
 240:
                     myparagraph.Foreground = System.Windows.Media.Brushes.White
 250:
-                ElseIf Estado = 7 Or Estado = 20 Then
+                ElseIf Estado = EstadoSincronizacion.ErrorAlCrearTabla Or Estado = EstadoSincronizacion.DatoConfiguracionIncorrecta Then
 260:
                     myparagraph.Background = System.Windows.Media.Brushes.DarkRed
 270:
                     myparagraph.Foreground = System.Windows.Media.Brushes.White
 280:
-                ElseIf Estado = 4 Then
+                ElseIf Estado = EstadoSincronizacion.TablaCreada Then
 290:
                     myparagraph.Background = System.Windows.Media.Brushes.DarkGreen
 300:
                     myparagraph.Foreground = System.Windows.Media.Brushes.White
 310:
-                ElseIf Estado = 0 Then
+                ElseIf Estado = EstadoSincronizacion.Iniciado Then
 320:
                     myparagraph.Background = System.Windows.Media.Brushes.LightSkyBlue
 330:
-                ElseIf Estado = 8 Then
+                ElseIf Estado = EstadoSincronizacion.Finalizado Then
 340:
                     myparagraph.Background = System.Windows.Media.Brushes.LightSkyBlue
 350:
-                ElseIf Estado = 9 Then
+                ElseIf Estado = EstadoSincronizacion.AnalizandoEstructuraDeTabla Then
 360:
                     myparagraph.Background = System.Windows.Media.Brushes.LemonChiffon
 370:
-                ElseIf Estado = 10 Or Estado = 19 Then
+                ElseIf Estado = EstadoSincronizacion.EstructuraTablaCorrecta Or Estado = EstadoSincronizacion.DatoConfiguracionCorrecta Then
 380:
                     myparagraph.Background = System.Windows.Media.Brushes.White
 390:
-                ElseIf Estado = 11 Then
+                ElseIf Estado = EstadoSincronizacion.EstructuraTablaIncorrecta Then
 400:
                     myparagraph.Background = System.Windows.Media.Brushes.LightSalmon
 410:

@@ -363,13 +363,13 @@ Partial Public Class MainWindow
                 ' Inactive commands are dropped without a report. The terminal check applies only
                 ' when the id is 1, so other ids run for any terminal.
                 If Activa = CType("False", Boolean) Then
-                ElseIf Id_Api = 1 And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
+                ElseIf Id_Api = ApiList.RespaldoDeBase And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro local ")
                 Else
                     Dim comandoApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
                     Dim Rpta1 = VerificarEjecucionDelApi(comandoApi).Split("|")
                     If Rpta1(0) = True Then
-                        BgAPI.ReportProgress(50, Rpta1(1))
+                        BgAPI.ReportProgress(EstadoSubida.d_Correcto, Rpta1(1))
                         ' Esta informacion y actualizacion no se esta usando pero se debe dejar porque es importante para futuras versiones
                         EjecutarApi1(comandoApi)
                     Else
@@ -396,14 +396,14 @@ Partial Public Class MainWindow
                     id_barra = 0
                 End Try
                 If Activa = CType("False", Boolean) Then
-                ElseIf Id_Api = 2 And id_barra <> Id_Barras_Cajas_Actual Then
+                ElseIf Id_Api = ApiList.InsertUpdateEnBase And id_barra <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro Terminal ")
                 Else
                     ' Activa is already True at this point. This also requires the raw text to
                     ' read "true" in any letter case.
                     If campos(1).ToString.ToLower = "true" Then
                         Dim comandoApi As New clsApi(Id_Api, Comando, Activa, id_barra)
-                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
+                        BgAPI.ReportProgress(EstadoSubida.d_Correcto, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
                         Dim RptaApi2 = EjecutarApi2(comandoApi)
                         BgAPI.ReportProgress(100, RptaApi2)
                     End If
@@ -428,12 +428,12 @@ Partial Public Class MainWindow
                     Id_Barra_Cajas = 0
                 End Try
                 If Activa = CType("False", Boolean) Then
-                ElseIf Id_Api = 3 And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
+                ElseIf Id_Api = ApiList.SQLEnBase And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro Terminal ")
                 Else
                     If campos(1).ToString.ToLower = "true" Then
                         Dim comandoApi As New clsApi(Id_Api, Comando, Activa, Id_Barra_Cajas)
-                        BgAPI.ReportProgress(50, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
+                        BgAPI.ReportProgress(EstadoSubida.d_Correcto, "Se envia comando para ejecucion del API " + CStr(comandoApi.Id_Api))
                         Dim Rpta3 As String = EjecutarApi3(comandoApi)
                         BgAPI.ReportProgress(100, Rpta3)
                     End If

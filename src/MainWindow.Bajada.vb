@@ -31,7 +31,7 @@ Partial Public Class MainWindow
         Dim CodError As Integer
         Try
             CodError = 10
-            BgBajar.ReportProgress(0, "Inicia Sincronizacion Local")
+            BgBajar.ReportProgress(EstadoSubida.a_Incio, "Inicia Sincronizacion Local")
 
             CodError = 20
             Dim retsuperior As String = ConectarrstrPrimeravezEmp("id=tablasporbajar&emp=" & mihal)
@@ -64,7 +64,7 @@ Partial Public Class MainWindow
                         CodError = 140
                     Next
                     CodError = 150
-                    BgBajar.ReportProgress(52, listatablas)
+                    BgBajar.ReportProgress(EstadoSubida.i_listado, listatablas)
                     CodError = 160
                     For Each dr As DataRow In datasetsuperior.Tables(0).Rows
                         CodError = 170
@@ -82,7 +82,7 @@ Partial Public Class MainWindow
                         Else
 
                             CodError = 220
-                            BgBajar.ReportProgress(51, "Inicia Sincronizacion tabla Local:" & dr(1).ToString())
+                            BgBajar.ReportProgress(EstadoSubida.h_correcto_nombre_tabla, "Inicia Sincronizacion tabla Local:" & dr(1).ToString())
                             CodError = 230
                             Dim ret As String = SincronizaTablaAbajo(dr(1).ToString())
 
@@ -113,7 +113,7 @@ Partial Public Class MainWindow
                                 CodError = 330
                             Next
                             CodError = 340
-                            BgBajar.ReportProgress(60, "Finaliza Sincronizacion tabla Local:" & dr(1).ToString())
+                            BgBajar.ReportProgress(EstadoSubida.e_TerminaProceso, "Finaliza Sincronizacion tabla Local:" & dr(1).ToString())
                             CodError = 350
                             ' Pauses between tables on the worker thread, so the window stays
                             ' responsive. For example, 5 seconds gives 5000 ms, and 0 means no
@@ -149,7 +149,7 @@ Partial Public Class MainWindow
                 CodError = 480
                 If datasetinf.Tables.Count > 0 Then
                     CodError = 490
-                    BgBajar.ReportProgress(51, "Inicia Sincronizacion Tabla Facturación")
+                    BgBajar.ReportProgress(EstadoSubida.h_correcto_nombre_tabla, "Inicia Sincronizacion Tabla Facturación")
                     CodError = 500
                     Dim ret As String = SincronizaTablaFacturacionAnulado(datasetinf.Tables(0))
                     CodError = 510
@@ -163,12 +163,12 @@ Partial Public Class MainWindow
                         If item(0).Length > 0 Then BgBajar.ReportProgress(item(0), item(1))
                     Next
                     CodError = 540
-                    BgBajar.ReportProgress(60, "Finaliza Sincronizacion tabla Local Facturación")
+                    BgBajar.ReportProgress(EstadoSubida.e_TerminaProceso, "Finaliza Sincronizacion tabla Local Facturación")
                     CodError = 550
                 End If
             End If
             CodError = 560
-            BgBajar.ReportProgress(100, "Fin Sincronizacion Local")
+            BgBajar.ReportProgress(EstadoSubida.f_Fin, "Fin Sincronizacion Local")
         Catch ex As Exception
             'Cuando el Gestor Requiera el Log del Error
 
@@ -189,13 +189,13 @@ Partial Public Class MainWindow
             ' For 52 and 100 the message only replaces the table list and is not logged. For 100
             ' the list becomes the single entry "Fin Sincronizacion Local", which this handler
             ' never draws.
-            If e.ProgressPercentage = 52 Or e.ProgressPercentage = 100 Then
+            If e.ProgressPercentage = EstadoSubida.i_listado Or e.ProgressPercentage = EstadoSubida.f_Fin Then
                 CodError = 30
                 txtLb = Convert.ToString(e.UserState).Split("|")
                 CodError = 40
                 Me.lstBajada.Items.Clear()
                 CodError = 50
-            ElseIf e.ProgressPercentage = 51 Then
+            ElseIf e.ProgressPercentage = EstadoSubida.h_correcto_nombre_tabla Then
                 CodError = 60
                 Dim mensajeTabla As String = Convert.ToString(e.UserState)
                 CodError = 70

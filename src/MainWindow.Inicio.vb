@@ -499,7 +499,7 @@ Partial Public Class MainWindow
         ' "30~clientes|70~ventas|" loses its final "|" and produces the reports (30, clientes) and
         ' (70, ventas). Entries with an empty percent are skipped.
         Try
-10:         BgSubir.ReportProgress(0, "Inicia Sincronizacion WEB")
+10:         BgSubir.ReportProgress(EstadoSubida.a_Incio, "Inicia Sincronizacion WEB")
             'Identificar si el terminal existe y esta activo
 20:         Dim resultado As String = conectarrstrprimeravez("id=actualizar&emp=" + mihal)
 
@@ -517,7 +517,7 @@ Partial Public Class MainWindow
 100:            For Each ROW As DataRow In ds.Tables(0).Rows
 110:                cadena = cadena & ROW.Item(1).ToString() & "|"
 120:            Next
-130:            BgSubir.ReportProgress(52, cadena)
+130:            BgSubir.ReportProgress(EstadoSubida.i_listado, cadena)
 140:            For Each Row As DataRow In ds.Tables(0).Rows
 150:                CargaHalSincronizacion()
 160:                UbicarServidor()
@@ -525,7 +525,7 @@ Partial Public Class MainWindow
 180:                    BgSubir.ReportProgress(60, "Terminal Desactivado:" & Row.Item(1).ToString())
 190:                Else
 
-200:                    BgSubir.ReportProgress(20, "Inicia Sincronizacion tabla WEB:" & Row.Item(1).ToString())
+200:                    BgSubir.ReportProgress(EstadoSubida.b_IniciaProceso, "Inicia Sincronizacion tabla WEB:" & Row.Item(1).ToString())
 210:                    Dim cadenasincronizar As String = sincronizatabla(Row.Item(1).ToString())
 220:                    If cadenasincronizar.Count > 0 Then
 230:                        cadenasincronizar = cadenasincronizar.Substring(0, cadenasincronizar.Length - 1)
@@ -537,13 +537,13 @@ Partial Public Class MainWindow
 290:                            BgSubir.ReportProgress(CInt(avancecadena(0)), avancecadena(1))
 300:                        End If
 310:                    Next
-320:                    BgSubir.ReportProgress(60, "Finaliza Sincronizacion tabla WEB:" & Row.Item(1).ToString())
+320:                    BgSubir.ReportProgress(EstadoSubida.e_TerminaProceso, "Finaliza Sincronizacion tabla WEB:" & Row.Item(1).ToString())
 330:                    Thread.Sleep(1000 * LapsoEsperaEnSec)
 340:                End If
 350:            Next
 360:        End If
 
-370:        BgSubir.ReportProgress(100, "Fin Sincronizacion WEB")
+370:        BgSubir.ReportProgress(EstadoSubida.f_Fin, "Fin Sincronizacion WEB")
         Catch ex As Exception
             ' Any exception, such as a non-numeric percent in the table result, stops the
             ' remaining tables. Because it is caught here, the "Fin Sincronizacion WEB" report is

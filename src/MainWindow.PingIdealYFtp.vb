@@ -57,7 +57,7 @@ Partial Public Class MainWindow
 
 70:         Dim parrafo As New Paragraph(New Run(Me.lineasAPI.ToString + ":" + DateTime.Now.ToString + ": " + nuevalinea))
 
-80:         If Estado = 50 Then
+80:         If Estado = EstadoSubida.d_Correcto Then
 90:             parrafo.Background = Brushes.Green
 100:        Else
 110:            parrafo.Background = Brushes.White
@@ -134,7 +134,7 @@ Partial Public Class MainWindow
 20:             Dim message As New MessageSincronizacionBaseIdeal
 
 30:             message.Mensaje = "Iniciando Sincronizacion de Tablas"
-40:             agregarLineaIdeal(message, 0)
+40:             agregarLineaIdeal(message, EstadoSincronizacion.Iniciado)
 
 50:             TimerIdeal.Stop()
 

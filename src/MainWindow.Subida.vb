@@ -30,11 +30,11 @@ Partial Public Class MainWindow
 10:         Dim estadoz As Integer = 24
             Dim statususuario As String
 
-20:         If (e.ProgressPercentage = 52) Or (e.ProgressPercentage = 100) Then
+20:         If (e.ProgressPercentage = EstadoSubida.i_listado) Or (e.ProgressPercentage = EstadoSubida.f_Fin) Then
 30:             txtL = Convert.ToString(e.UserState).Split("|")
 40:             lstSubida.Items.Clear()
 50:
-            ElseIf e.ProgressPercentage = 20 Then
+            ElseIf e.ProgressPercentage = EstadoSubida.b_IniciaProceso Then
 60:             statususuario = Convert.ToString(e.UserState)
 70:             Dim partesistema() As String = statususuario.Split(":")
 80:             lstSubida.Items.Clear()
@@ -114,36 +114,36 @@ Partial Public Class MainWindow
             End If
 
 70:         Dim Para1 As New Paragraph(New Run(lineas.ToString & ":" & DateTime.Now.ToString & ": " & nuevalinea & "|" & Estado))
-80:         If Estado = 0 Then
+80:         If Estado = EstadoSubida.a_Incio Then
 90:             Para1.Foreground = Brushes.Black
 100:            Para1.Background = Brushes.White
 110:
-            ElseIf Estado = 20 Then
+            ElseIf Estado = EstadoSubida.b_IniciaProceso Then
 120:            Para1.Foreground = Brushes.Black
 130:            Para1.Background = Brushes.White
 140:
-            ElseIf Estado = 30 Then
+            ElseIf Estado = EstadoSubida.c_Problema Then
 150:            Para1.Foreground = Brushes.Red
 160:            Para1.Background = Brushes.White
 170:
-            ElseIf Estado = 50 Then
+            ElseIf Estado = EstadoSubida.d_Correcto Then
 180:            Para1.Foreground = Brushes.DarkGreen
 190:            Para1.Background = Brushes.White
 200:
-            ElseIf Estado = 51 Then
+            ElseIf Estado = EstadoSubida.h_correcto_nombre_tabla Then
 210:            Para1.Foreground = Brushes.DarkBlue
 220:            Para1.FontSize = 16
 230:            Para1.Background = Brushes.White
 240:
-            ElseIf Estado = 60 Then
+            ElseIf Estado = EstadoSubida.e_TerminaProceso Then
 250:            Para1.Foreground = Brushes.Black
 260:            Para1.Background = Brushes.White
 270:
-            ElseIf Estado = 100 Then
+            ElseIf Estado = EstadoSubida.f_Fin Then
 280:            Para1.Foreground = Brushes.Black
 290:            Para1.Background = Brushes.White
 300:
-            ElseIf Estado = 35 Then
+            ElseIf Estado = EstadoSubida.g_critico Then
 310:            Para1.Foreground = Brushes.White
 320:            Para1.Background = Brushes.Red
 330:
