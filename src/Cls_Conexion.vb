@@ -67,7 +67,6 @@ Public Class Cls_Conexion
         Dim resultado As DataSet
         Dim da As NpgsqlDataAdapter
 10:     resultado = New DataSet
-20:     da = New NpgsqlDataAdapter
 30:     Try
 40:         _con = New NpgsqlConnection(ruta)
 50:         _con.Open()

@@ -51,7 +51,6 @@ Partial Public Class MainWindow
                     ' and this table is skipped.
                     DTCloud = DTVCloud.Tables(0)
 
-                    json = ""
                     json = ApiConf("id=8&ne=" + numemp + "&t=" + Tabla)
                     DTVIdeal = jsonadataset(json)
                     ' With no local table, DTIdeal stays Nothing and every cloud row is sent to
@@ -223,7 +222,6 @@ ingresarDatos:
                                     If InStr(insert, "Error", CompareMethod.Text) = 0 Then
                                         Dim ic As Integer = 0
                                         For Each CampoIndividual As String In Campos
-                                            insert = ""
                                             insert = ApiConf("id=6&t=" & Tabla & "&c=" & CampoIndividual & "&v=" & Uri.EscapeDataString(RowCloud(0).Item(CampoIndividual).ToString) & "&e=" & numemp & "&i=" & idCloud & "&ta=u&td=" & TipoDatoCampos(ic))
                                             ' A failed field is reported and the loop continues,
                                             ' so the record can end up partly filled.

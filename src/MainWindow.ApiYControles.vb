@@ -137,9 +137,8 @@ Namespace Sincronizador
                 request.Method = "POST"
 90:
 100:
-                Dim postData As String = newPosData
 110:
-                Dim byteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(postData)
+                Dim byteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(newPosData)
 
 120:
                 request.ContentType = "application/x-www-form-urlencoded"
@@ -193,9 +192,8 @@ Namespace Sincronizador
                 request.Method = "POST"
 40:
 50:
-                Dim postData As String = newPosData
 60:
-                Dim byteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(postData)
+                Dim byteArray() As Byte = System.Text.Encoding.UTF8.GetBytes(newPosData)
 70:
                 request.ContentType = "application/x-www-form-urlencoded"
 80:
@@ -598,12 +596,10 @@ Namespace Sincronizador
             ' Acts only while Left Shift is held in log_SQL. The whole log text is encrypted and
             ' added to the end of MyFlowSQL as one new paragraph.
             If aplastado2 Then
-                Dim stream As New System.IO.MemoryStream()
                 Dim textRange As New System.Windows.Documents.TextRange(Me.log_SQL.Document.ContentStart, Me.log_SQL.Document.ContentEnd)
                 Dim textsave As String = textRange.Text
                 Dim textencriptado As String
                 textencriptado = mod_variablesglobales.Encriptar(textsave)
-                textRange = Nothing
 
 
                 Dim myparagraph As New System.Windows.Documents.Paragraph(New System.Windows.Documents.Run(textencriptado))

@@ -98,14 +98,12 @@ Partial Public Class MainWindow
 10:     Try
             'Buscamos el Instalador de POSTGRES
 20:         PG_DumpExePath()
-30:         Dim PostgreSQLPath = strInstallLocation
-40:         Dim pgsqlPath As String = Environment.CurrentDirectory + "\pgsql\bin\"
 50:         Dim PostgreSQLPath2 As String = Environment.CurrentDirectory
 60:         If Not Directory.Exists(PostgreSQLPath2 + "\backup") Then
 70:             Directory.CreateDirectory(PostgreSQLPath2 + "\backup\")
 80:
             End If
-90:         Dim rpta = CrearBatBackUpBase().Split("|")
+90:         CrearBatBackUpBase()
 100:        Dim accion = EjecutarBatSeguridad.Split("|")
 110:        Return accion(0)
         Catch ex As Exception
@@ -362,7 +360,7 @@ Partial Public Class MainWindow
                 End Try
                 ' Inactive commands are dropped without a report. The terminal check applies only
                 ' when the id is 1, so other ids run for any terminal.
-                If Activa = CType("False", Boolean) Then
+                If Activa = False Then
                 ElseIf Id_Api = ApiList.RespaldoDeBase And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro local ")
                 Else
@@ -395,7 +393,7 @@ Partial Public Class MainWindow
                 Catch ex As Exception
                     id_barra = 0
                 End Try
-                If Activa = CType("False", Boolean) Then
+                If Activa = False Then
                 ElseIf Id_Api = ApiList.InsertUpdateEnBase And id_barra <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro Terminal ")
                 Else
@@ -427,7 +425,7 @@ Partial Public Class MainWindow
                 Catch ex As Exception
                     Id_Barra_Cajas = 0
                 End Try
-                If Activa = CType("False", Boolean) Then
+                If Activa = False Then
                 ElseIf Id_Api = ApiList.SQLEnBase And Id_Barra_Cajas <> Id_Barras_Cajas_Actual Then
                     BgAPI.ReportProgress(100, "Api para otro Terminal ")
                 Else
@@ -466,7 +464,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Private Sub BgAPI_RunWorkerCompleted(sender As Object, e As RunWorkerCompletedEventArgs) Handles BgAPI.RunWorkerCompleted
         Try
-10:         Semaforo(Semaforos.Api, CType(False, Boolean))
+10:         Semaforo(Semaforos.Api, False)
             TimerApi.Interval = TimeSpan.FromMinutes(1)
 20:         TimerApi.Start()
         Catch ex As Exception

@@ -495,7 +495,7 @@ Partial Public Class MainWindow
                 CodError = 310
             End Try
             CodError = 320
-            Return mistring.ToString
+            Return mistring
         Catch ex As Exception
             'Cuando el Gestor Requiera el Log del Error
 

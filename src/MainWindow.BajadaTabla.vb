@@ -163,13 +163,13 @@ Partial Public Class MainWindow
                                                     inicio = 700
                                                 Else
                                                     inicio = 710
-                                                    instruccion = instruccion & row_tabla_estructura("column_name").ToString & "='" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Replace("."c, "."c).Substring(0, 4) & "',"
+                                                    instruccion = instruccion & row_tabla_estructura("column_name").ToString & "='" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Substring(0, 4) & "',"
                                                     inicio = 720
                                                 End If
                                                 inicio = 730
                                             Else
                                                 inicio = 740
-                                                instruccion = instruccion & row_tabla_estructura("column_name").ToString & "='" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Replace("."c, "."c) & "',"
+                                                instruccion = instruccion & row_tabla_estructura("column_name").ToString & "='" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty) & "',"
                                                 inicio = 750
                                             End If
                                             inicio = 760
@@ -258,7 +258,7 @@ Partial Public Class MainWindow
                                         inicio = 1150
                                         If IsNumeric(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1160
-                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Replace("."c, "."c) & "',"
+                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty) & "',"
                                             inicio = 1170
                                         ElseIf IsDate(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1180
@@ -317,7 +317,7 @@ Partial Public Class MainWindow
                                         inicio = 1420
                                         If IsNumeric(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1430
-                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty).Replace("."c, "."c) & "',"
+                                            inst2actu = inst2actu.Trim & "'" & row_tabla(row_tabla_estructura("column_name").ToString).ToString.Replace(",", String.Empty) & "',"
                                             inicio = 1440
                                         ElseIf IsDate(row_tabla(row_tabla_estructura("column_name").ToString).ToString) = True Then
                                             inicio = 1450

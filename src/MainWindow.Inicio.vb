@@ -35,10 +35,10 @@ Partial Public Class MainWindow
 
 
 60:             n = mixmldoc.SelectSingleNode("/alritix/Valores/ruta")
-70:             IPServer = n.InnerText.ToString
+70:             IPServer = n.InnerText
 
-80:             link1 = n.InnerText.ToString
-90:             Me.Title = "Sincronizador Alritix 3.0 -" & link1.ToString
+80:             link1 = n.InnerText
+90:             Me.Title = "Sincronizador Alritix 3.0 -" & link1
 
 100:        End If
 110:    Catch ex As Exception
@@ -62,7 +62,7 @@ Partial Public Class MainWindow
 30:             ruta = AppDomain.CurrentDomain.BaseDirectory & "servicio.xml"
 40:             mixmldoc.Load(ruta)
 50:             n = mixmldoc.SelectSingleNode("/alritix/Valores/p")
-60:             pass = n.InnerText.ToString()
+60:             pass = n.InnerText
 
 70:             cadenaconexion.PassPostgres = pass
 80:         Else
@@ -165,16 +165,14 @@ Partial Public Class MainWindow
 
         Try
 10:         Dim mycontrol As New Cls_Conexion
-20:         Dim nreg As Integer
 
 30:         Dim sqlstr As String
 
 40:         sqlstr = "select hal, halemp,numemp,id_locales from sincronizar"
-50:         Dim dato1 As New DataSet
+50:         Dim dato1 As DataSet
 60:         dato1 = mycontrol.Ds(cadenaconexion.ToString, sqlstr, "hal")
 70:         If dato1 IsNot Nothing Then
 80:             If dato1.Tables.Count > 0 Then
-90:                 nreg = dato1.Tables(0).Rows.Count
 100:                For Each row As DataRow In dato1.Tables(0).Rows
 110:                    mihal = row("hal").ToString()
 120:                    mihalemp = row("halemp").ToString()

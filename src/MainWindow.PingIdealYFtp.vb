@@ -281,11 +281,11 @@ Partial Public Class MainWindow
         Dim datasetConf As DataSet
         Dim datasetLoc As DataSet
 
-20:     apiIdealConfGlob = ApiConf("id=8&ne=" & numemp & "&t=" & "configuraciones_globales_unico" & "")
+20:     apiIdealConfGlob = ApiConf("id=8&ne=" & numemp & "&t=configuraciones_globales_unico")
 30:     datasetConf = jsonadataset(apiIdealConfGlob)
 40:     TableIdealConfGlob = datasetConf.Tables(0)
 
-50:     apiIdealConfLoc = ApiConf("id=8&ne=" & numemp & "&t=" & "configuraciones_globales" & "")
+50:     apiIdealConfLoc = ApiConf("id=8&ne=" & numemp & "&t=configuraciones_globales")
 60:     datasetLoc = jsonadataset(apiIdealConfLoc)
 70:     TableIdealConfLoc = datasetLoc.Tables(0)
 
@@ -313,11 +313,11 @@ Partial Public Class MainWindow
 270:                mymessage.Campo = idconf & "-" & campo
 280:                mymessage.Estado = EstadoSincronizacion.DatoConfiguracionIncorrecta
 
-290:                Dim apiret As String = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=id&v=" & idconf & _
+290:                Dim apiret As String = ApiConf("id=6&t=configuraciones_globales&c=id&v=" & idconf & _
                             "&e=" & numemp & "&i=" & idconf & "&ta=i&td=bigint")
-300:                apiret = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=id_configuraciones_globales_unico&v=" & idconf & _
+300:                apiret = ApiConf("id=6&t=configuraciones_globales&c=id_configuraciones_globales_unico&v=" & idconf & _
                             "&e=" & numemp & "&i=" & idconf & "&ta=u&td=bigint")
-310:                apiret = ApiConf("id=6&t=" & "configuraciones_globales" & "&c=valor&v=" & Uri.EscapeDataString(valor) & _
+310:                apiret = ApiConf("id=6&t=configuraciones_globales&c=valor&v=" & Uri.EscapeDataString(valor) & _
                             "&e=" & numemp & "&i=" & idconf & "&ta=u&td=text")
 
 320:            End If

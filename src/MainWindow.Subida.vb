@@ -71,14 +71,7 @@ Partial Public Class MainWindow
 330:
             End If
         Catch ex As Exception
-            Dim _Nombre_Sistema As String = "Sincronizador"
-            Dim _Pagina As String = "MainWindow"
-            Dim _Metodo As String = "BgSubir_ProgressChanged"
-            Dim _Funcion_SC As String = "Sub"
-            Dim _Parametros As String = ""
-            Dim _Linea As Integer
-            _Linea = Err.Erl
-            SaveError(_Nombre_Sistema, _Pagina, _Metodo, _Funcion_SC, _Parametros, _Linea.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "BgSubir_ProgressChanged", "Sub", "", Err.Erl.ToString, ex, "")
 
         End Try
     End Sub
@@ -91,14 +84,7 @@ Partial Public Class MainWindow
 40:         Timer2.Start()
 50:         btn_sincronizar.IsEnabled = True
         Catch ex As Exception
-            Dim _Nombre_Sistema As String = "Sincronizador"
-            Dim _Pagina As String = "MainWindow"
-            Dim _Metodo As String = "BgSubir_RunWorkerCompleted"
-            Dim _Funcion_SC As String = "Sub"
-            Dim _Parametros As String = ""
-            Dim _Linea As Integer
-            _Linea = Err.Erl
-            SaveError(_Nombre_Sistema, _Pagina, _Metodo, _Funcion_SC, _Parametros, _Linea.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "BgSubir_RunWorkerCompleted", "Sub", "", Err.Erl.ToString, ex, "")
 
         End Try
     End Sub
@@ -157,14 +143,7 @@ Partial Public Class MainWindow
 390:        rich_txt_log.ScrollToEnd()
 400:        lineas += 1
         Catch ex As Exception
-            Dim _Nombre_Sistema As String = "Sincronizador"
-            Dim _Pagina As String = "MainWindow"
-            Dim _Metodo As String = "agregarlinea"
-            Dim _Funcion_SC As String = "Sub"
-            Dim _Parametros As String = ""
-            Dim _Linea As Integer
-            _Linea = Err.Erl
-            SaveError(_Nombre_Sistema, _Pagina, _Metodo, _Funcion_SC, _Parametros, _Linea.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "agregarlinea", "Sub", "", Err.Erl.ToString, ex, "")
         End Try
 
     End Sub
@@ -179,14 +158,7 @@ Partial Public Class MainWindow
             End If
 
         Catch ex As Exception
-            Dim _Nombre_Sistema As String = "Sincronizador"
-            Dim _Pagina As String = "MainWindow"
-            Dim _Metodo As String = "sincronizadatos"
-            Dim _Funcion_SC As String = "Sub"
-            Dim _Parametros As String = ""
-            Dim _Linea As Integer
-            _Linea = Err.Erl
-            SaveError(_Nombre_Sistema, _Pagina, _Metodo, _Funcion_SC, _Parametros, _Linea.ToString, ex, "")
+            SaveError("Sincronizador", "MainWindow", "sincronizadatos", "Sub", "", Err.Erl.ToString, ex, "")
         End Try
     End Sub
 
@@ -384,9 +356,7 @@ Partial Public Class MainWindow
             End If
 1340:
         Catch ex As Exception
-1350:       Dim msg As String = ""
-1360:       msg = ex.Message
-1370:       fallo = fallo & 35 & "~Error:Tablas Superiores:" & nombretabla & ":" & msg & "|"
+1370:       fallo = fallo & 35 & "~Error:Tablas Superiores:" & nombretabla & ":" & ex.Message & "|"
 1380:
         End Try
 1390:   Return fallo

@@ -205,7 +205,6 @@ Partial Public Class MainWindow
 
 70:         Dim return_value As String = Nothing
 80:         Dim request As WebRequest = WebRequest.Create(dns)
-90:         Dim tmp() As String = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
 100:        Dim loResponse As WebResponse = request.GetResponse()
 110:        Using loSR As StreamReader = New StreamReader(loResponse.GetResponseStream())
 120:            return_value = loSR.ReadToEnd()
@@ -240,7 +239,6 @@ Partial Public Class MainWindow
 
 70:         Dim return_value As String = Nothing
 80:         Dim request As WebRequest = WebRequest.Create(dns)
-90:         Dim tmp() As String = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
 100:        Dim loResponse As WebResponse = request.GetResponse()
 110:        Using loSR As StreamReader = New StreamReader(loResponse.GetResponseStream())
 120:            return_value = loSR.ReadToEnd()
@@ -274,7 +272,6 @@ Partial Public Class MainWindow
         Dim return_value As String = Nothing
 
         Dim request As WebRequest = WebRequest.Create(dns)
-        Dim tmp() As String = varia.Split(New String() {"||"}, StringSplitOptions.RemoveEmptyEntries)
         Dim loResponse As WebResponse = request.GetResponse()
         Using loSR As StreamReader = New StreamReader(loResponse.GetResponseStream())
             return_value = loSR.ReadToEnd()
@@ -308,8 +305,7 @@ Partial Public Class MainWindow
     ''' </summary>
     Public Function DataTableToJSon(ByVal dt As DataTable) As String
         Try
-            Dim arrRetorno = Newtonsoft.Json.JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
-            Return arrRetorno
+            Return Newtonsoft.Json.JsonConvert.SerializeObject(dt, Newtonsoft.Json.Formatting.Indented)
         Catch exq As Exception
             Return ""
         End Try
