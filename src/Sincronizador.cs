@@ -66,11 +66,11 @@ namespace Sincronizador
 
         private string diasSemanaSincronizacaoEscLocal
         {
-            get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoEscLocal"].Value)); }
+            get { return Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoEscLocal"].Value); }
         }
         private string diasSemanaSincronizacaoProviders
         {
-            get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoProviders"].Value)); }
+            get { return Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoProviders"].Value); }
         }
 
         private decimal idTipoDocCNPJ { get { return Convert.ToDecimal(config.AppSettings.Settings["idTipoDocCNPJ"].Value); } }
@@ -92,12 +92,12 @@ namespace Sincronizador
 
         private string diasSemanaSincronizacaoEscAlunoCartao
         {
-            get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoEscAlunoCartao"].Value)); }
+            get { return Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoEscAlunoCartao"].Value); }
         }
 
         private string diasSemanaSincronizacaoUsers
         {
-            get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoUsers"].Value)); }
+            get { return Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoUsers"].Value); }
         }
 
         /// <summary>
@@ -180,19 +180,19 @@ namespace Sincronizador
 
         private string diasSemanaSincronizacaoScheduleRestr
         {
-            get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoScheduleRestr"].Value)); }
+            get { return Convert.ToString(config.AppSettings.Settings["diasSemanaSincronizacaoScheduleRestr"].Value); }
         }
 
         private Boolean enviaEmailCliente { get { return Convert.ToBoolean(Convert.ToString(config.AppSettings.Settings["enviaEmailCliente"].Value)); } }
-        private string loginEmail { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["loginEmail"].Value)); } }
-        private string senhaEmail { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["senhaEmail"].Value)); } }
-        private string emailSMTP { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["emailSMTP"].Value)); } }
-        private string destinatario { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["destinatario"].Value)); } }
-        private string nomeRemetente { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["nomeRemetente"].Value)); } }
-        private string assunto { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["assunto"].Value)); } }
-        private string destinatarioErro { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["destinatarioErro"].Value)); } }
-        private string nomeRemetenteErro { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["nomeRemetenteErro"].Value)); } }
-        private string assuntoErro { get { return Convert.ToString(Convert.ToString(config.AppSettings.Settings["assuntoErro"].Value)); } }
+        private string loginEmail { get { return Convert.ToString(config.AppSettings.Settings["loginEmail"].Value); } }
+        private string senhaEmail { get { return Convert.ToString(config.AppSettings.Settings["senhaEmail"].Value); } }
+        private string emailSMTP { get { return Convert.ToString(config.AppSettings.Settings["emailSMTP"].Value); } }
+        private string destinatario { get { return Convert.ToString(config.AppSettings.Settings["destinatario"].Value); } }
+        private string nomeRemetente { get { return Convert.ToString(config.AppSettings.Settings["nomeRemetente"].Value); } }
+        private string assunto { get { return Convert.ToString(config.AppSettings.Settings["assunto"].Value); } }
+        private string destinatarioErro { get { return Convert.ToString(config.AppSettings.Settings["destinatarioErro"].Value); } }
+        private string nomeRemetenteErro { get { return Convert.ToString(config.AppSettings.Settings["nomeRemetenteErro"].Value); } }
+        private string assuntoErro { get { return Convert.ToString(config.AppSettings.Settings["assuntoErro"].Value); } }
 
         protected override void OnStart(string[] args)
         {
