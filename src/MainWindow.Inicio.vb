@@ -47,7 +47,7 @@ Partial Public Class MainWindow
     End Sub
 
     ''' <summary>
-    ''' The password goes into cadenaconexion, the connection every job uses.
+    ''' The password goes into cadenaconexion, the connection the whole window uses.
     ''' </summary>
     Private Sub CargarVariablesServicios()
 
