@@ -27,7 +27,6 @@ Partial Public Class MainWindow
 20:         Dim mixmldoc As New Xml.XmlDocument
             Dim n As Xml.XmlNode
 30:         Dim ruta As String = AppDomain.CurrentDomain.BaseDirectory & "wingenser.xml"
-            Dim mynodo As String
 
 40:         If File.Exists(ruta) Then
 
